@@ -1,7 +1,6 @@
 Imports Microsoft.Office.Interop
 Imports System.IO
 Imports System.Windows.Forms
-Imports WL = LordaLiaAddin
 Imports IOL = iwantedue.OutlookStorage
 Imports Microsoft.Win32
 

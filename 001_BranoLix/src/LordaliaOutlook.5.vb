@@ -10,8 +10,6 @@ Partial Public Class LordaliaOutlook
   ' + + + + + + + + + + + + + + + + + + + + + + + + +
   ' + for Outlook                                   +
   ' + + + + + + + + + + + + + + + + + + + + + + + + +
-Private ReadOnly Property moSentItems() As Outlook.Items
-Private ReadOnly Property moA() As Outlook.Application
 
   Public Sub New(ByVal sAddinVersion As String, ByVal oA As Outlook.Application)
     colAddresses = New Collection

@@ -2,7 +2,6 @@ Imports System.Windows.Forms
 Imports Microsoft.Office.Interop
 Imports Microsoft.Win32
 
-Imports WL = BranoLix.WinLocal
 
 Partial Public Class LordaliaOutlook
 

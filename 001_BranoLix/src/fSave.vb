@@ -11,7 +11,7 @@ Public Class fSave
         ' running more than once.
         If bShown Then Exit Sub
         bShown = True
-        oDO.SaveItemsToLordalia(colItems, bSentItemsFolder)
+        oDO.SaveItemsToLordalia(colItems, bSentItemsFolder, 0)
         Me.Close()
     End Sub
 
