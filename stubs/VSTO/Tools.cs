@@ -24,6 +24,10 @@ namespace Microsoft.Office.Tools
         // Office asks the add-in for its XML ribbon (IRibbonExtensibility) through this call.
         public IRibbonExtensibility GetRibbonExtensibility() => CreateRibbonExtensibilityObject();
         protected virtual IRibbonExtensibility CreateRibbonExtensibilityObject() => null;
+
+        // The runtime makes the add-in's designer ribbons through this call.
+        public Ribbon.RibbonBase[] GetRibbonObjects() => CreateRibbonObjects();
+        protected virtual Ribbon.RibbonBase[] CreateRibbonObjects() => new Ribbon.RibbonBase[0];
     }
 }
 
