@@ -183,6 +183,17 @@ namespace Microsoft.Office.Interop.Outlook
             return oStored;
         }
 
+        // Host act: a mail arrives in this folder (a .msg file from elsewhere).
+        public MailItem Receive(string sMsgFile)
+        {
+            string sFile = Path.Combine(Dir, DateTime.Now.ToString("yyyyMMddHHmmssfff") + "-" + Path.GetFileName(sMsgFile));
+            File.Copy(sMsgFile, sFile);
+            var oStored = new MailItem(moApp, this, sFile);
+            Items.List.Add(oStored);
+            Items.RaiseItemAdd(oStored);
+            return oStored;
+        }
+
         internal MailItem Adopt(MailItem oMail, string sFile)
         {
             var oStored = new MailItem(moApp, this, sFile);
