@@ -18,7 +18,7 @@ using Storage = MsgReader.Outlook.Storage;
 namespace Microsoft.Office.Interop.Outlook
 {
     public enum OlUserPropertyType { olOutlookInternal = 0, olText = 1, olNumber = 3, olDateTime = 5, olYesNo = 6, olInteger = 20 }
-    public enum OlSaveAsType { olTXT = 0, olMSG = 3, olHTML = 5, olMSGUnicode = 9 }
+    public enum OlSaveAsType { olMSG = 3 }
     public enum OlInspectorClose { olSave = 0, olDiscard = 1, olPromptForSave = 2 }
     public enum OlDownloadState { olHeaderOnly = 0, olFullItem = 1 }
     public enum OlAddressEntryUserType { olExchangeUserAddressEntry = 0, olExchangeDistributionListAddressEntry = 1, olExchangeRemoteUserAddressEntry = 5, olSmtpAddressEntry = 30 }
@@ -112,7 +112,6 @@ namespace Microsoft.Office.Interop.Outlook
         internal NameSpace(Application oApp) { moApp = oApp; }
 
         public MAPIFolder GetDefaultFolder(OlDefaultFolders FolderType) => moApp.GetDefaultFolder(FolderType);
-        public Folders Folders => new Folders(moApp.AllFolders());
         public Recipient CreateRecipient(string RecipientName) => new Recipient(moApp, RecipientName, null, OlMailRecipientType.olTo);
 
         // The ids handed out by PropertyAccessor: the entry's name and address, hex-encoded.
@@ -460,7 +459,6 @@ namespace Microsoft.Office.Interop.Outlook
 
         // Outlook answers Nothing for a name the item does not have.
         public UserProperty this[object Index] => Index is string s ? List.FirstOrDefault(p => p.Name == s) : List[System.Convert.ToInt32(Index) - 1];
-        public UserProperty Find(string Name, object Custom = null) => this[Name];
 
         // Like Outlook, the property is also added to the folder's fields unless told not to.
         public UserProperty Add(string Name, OlUserPropertyType Type, object AddToFolderFields = null, object DisplayFormat = null)
@@ -575,7 +573,6 @@ namespace Microsoft.Office.Interop.Outlook
         public Attachments Attachments { get; private set; }
         public UserProperties UserProperties { get; private set; }
         public PropertyAccessor PropertyAccessor => new PropertyAccessor(this);
-        public string To => string.Join("; ", Recipients.List.Where(r => r.Type == (int)OlMailRecipientType.olTo).Select(r => r.Name));
 
         // A stable id: the folder and file the item is stored in.
         public string EntryID => FilePath == null ? "" :
@@ -607,10 +604,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         public void SaveAs(string Path, object Type = null)
         {
-            int nType = Type == null || Type is System.Reflection.Missing ? (int)OlSaveAsType.olMSG : System.Convert.ToInt32(Type);
-            if (nType == (int)OlSaveAsType.olTXT) File.WriteAllText(Path, Body);
-            else if (nType == (int)OlSaveAsType.olHTML) File.WriteAllText(Path, HTMLBody);
-            else if (!Dirty && FilePath != null) File.Copy(FilePath, Path, true);
+            if (!Dirty && FilePath != null) File.Copy(FilePath, Path, true);
             else WriteMsg(Path);
         }
 

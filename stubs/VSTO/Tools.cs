@@ -88,7 +88,6 @@ namespace Microsoft.Office.Tools.Ribbon
     public class RibbonPositionBuilder
     {
         public RibbonPosition AfterOfficeId(string officeId) => new RibbonPosition { OfficeId = officeId, After = true };
-        public RibbonPosition BeforeOfficeId(string officeId) => new RibbonPosition { OfficeId = officeId };
     }
 
     public abstract class RibbonComponent : Component

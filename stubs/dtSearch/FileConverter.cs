@@ -23,7 +23,6 @@ namespace dtSearch.Engine
         public string InputText { get; set; }
         public OutputFormats OutputFormat { get; set; } = OutputFormats.itHTML;
         public bool OutputToString { get; set; }
-        public string OutputFile { get; set; }
         public string OutputString { get; private set; } = "";
         public int ErrorCount { get; private set; }
 
@@ -61,7 +60,6 @@ namespace dtSearch.Engine
                 OutputString = sKind == "rtf" ? sInput : ToRtf(sText);
             else
                 OutputString = sText;
-            if (!OutputToString && !string.IsNullOrEmpty(OutputFile)) File.WriteAllText(OutputFile, OutputString);
         }
 
         private static string ToRtf(string sText)
