@@ -11,7 +11,6 @@ sleep 1
 dotnet test Tests/AddinTests/AddinTests.vbproj --no-build -nologo 2>&1 | tee test-output.log
 status=${PIPESTATUS[0]}
 kill $wm 2>/dev/null
-pkill -f lordalia.exe 2>/dev/null
 line=$(grep -E "(Passed|Failed)! +- Failed: +[0-9]+, Passed: +[0-9]+" test-output.log | tail -1)
 failed=$(echo "$line" | sed -E 's/.*Failed: +([0-9]+).*/\1/')
 passed=$(echo "$line" | sed -E 's/.*Passed: +([0-9]+).*/\1/')

@@ -1,6 +1,7 @@
 Imports Excel = Microsoft.Office.Interop.Excel
 
-''' <summary>The library calls made from outside: LordaLiaExcel and MsgReader.</summary>
+''' <summary>The library calls made from outside: LordaLiaExcel, WL.cListCopyDocs and MsgReader.</summary>
+<Collection("Client")>
 Public Class LibraryTests
 
     Public Sub New()
@@ -16,13 +17,27 @@ Public Class LibraryTests
         oApp.Add()
         Dim oDialogs As New Dialogs(Dialogs.Reply(MsgBoxResult.No), Dialogs.Reply(MsgBoxResult.Ok))
         oExcel.SaveToLordaLia()
-        oDialogs.Dispose()
-        Assert.EndsWith("|Cannot save to LordaLia", oDialogs.Seen(1))
         Dim sFile As String = Path.Combine(Root, Guid.NewGuid.ToString("N") & ".xlsx")
         File.WriteAllText(sFile, "cells")
         oApp.Open(sFile)
         oExcel.SaveToLordaLia()
+        oDialogs.Done()
+        Assert.EndsWith("|Cannot save to LordaLia", oDialogs.Seen(1))
         Assert.Equal(Path.GetFileName(sFile), Documents().Single()(2))
+    End Sub
+
+    <Fact>
+    Public Sub CopiesShowTheFilesOfAStoredDocumentOrSayItIsNotIn()
+        WriteOver("documents.txt", {String.Join(vbTab, "5", "1,2", "key", "Minutes", "", "")})
+        Dim oCopies As New WL.cListCopyDocs
+        Dim oDialogs As New Dialogs(Dialogs.Reply(MsgBoxResult.Ok), Dialogs.Reply(MsgBoxResult.Ok))
+        oCopies.SetDocID(5)
+        oCopies.ShowCopyDocs()
+        oCopies.SetDocID(6)
+        oCopies.ShowCopyDocs()
+        oDialogs.Done()
+        Assert.Contains("Document 5 (Minutes) stands in:" & Environment.NewLine & "1  General" & Environment.NewLine & "2  Archive", oDialogs.Seen(0))
+        Assert.EndsWith("|Document 6 is not in LordaLia.", oDialogs.Seen(1))
     End Sub
 
     <Fact>

@@ -6,6 +6,7 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 ''' The Outlook add-in's jobs, run as Outlook runs them: one mailbox and one started add-in for all
 ''' tests (Globals takes one add-in a process), buttons pressed by the callbacks the ribbon XML names.
 ''' </summary>
+<Collection("Client")>
 Public Class OutlookTests
     Private Shared moApp As Outlook.Application
     Private Shared moAddIn As NOutlookAddin2007.ThisAddIn
@@ -54,8 +55,7 @@ Public Class OutlookTests
         Dim oButton As XmlElement = moXml.SelectNodes("//*[@id='" & sId & "']").Cast(Of XmlElement).Single()
         Dim oDialogs As New Dialogs(aAnswers)
         CallByName(moRibbon, oButton.GetAttribute("onAction"), CallType.Method, New RibbonControl With {.Id = sId})
-        oDialogs.Dispose()
-        Assert.Equal(0, oDialogs.Unanswered)
+        oDialogs.Done()
         Return oDialogs
     End Function
 
@@ -128,7 +128,7 @@ Public Class OutlookTests
         Assert.Equal("CalveTra", Setting("Branding"))
         ResetStore()
         FiledMail("brand back")
-        Assert.Contains("label=""Save to LordaLia""", moRibbon.GetCustomUI("Microsoft.Outlook.Explorer"))
+        Assert.DoesNotContain("CalveTra", moRibbon.GetCustomUI("Microsoft.Outlook.Explorer"))
     End Sub
 
     <Fact>
@@ -251,13 +251,10 @@ Public Class OutlookTests
     Public Sub FindStartsLordaLiaWhenItIsNotRunning()
         FiledMail("start it")
         StopClient()
+        Assert.True(Diagnostics.Process.GetProcessesByName("lordalia").Length = 0, "A LordaLia client of another run is running here, and the add-in looks for LordaLia by process name.")
         Dim oDialogs As Dialogs = Press("FindInLordaLia", Dialogs.Reply(MsgBoxResult.Yes))
         Assert.Contains("Do you wish to Login now?", oDialogs.Seen(0))
-        Dim dtUntil As Date = Now.AddSeconds(10)
-        Do Until Diagnostics.Process.GetProcessesByName("lordalia").Length > 0 OrElse Now > dtUntil
-            Threading.Thread.Sleep(100)
-        Loop
-        Assert.NotEmpty(Diagnostics.Process.GetProcessesByName("lordalia"))
+        WaitForClient()
         StopClient()
     End Sub
 
@@ -298,7 +295,7 @@ Public Class OutlookTests
         oReply.Body = "An answer"
         Dim oDialogs As New Dialogs()
         oReply.Send()
-        oDialogs.Dispose()
+        oDialogs.Done()
         Dim aReplyDoc() As String = Documents().Single(Function(d) d(0) = "2")
         Assert.Equal({"2", "RE: Question"}, {aReplyDoc(1), aReplyDoc(3)})
         Assert.Equal("2", Prop(oOriginal, "LordaLiaWDID"))

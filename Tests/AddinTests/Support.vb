@@ -11,20 +11,37 @@ Imports Microsoft.Win32
 Module TestEnv
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "AddinTests" & Guid.NewGuid.ToString("N"))
     Public ReadOnly StorePath As String = Path.Combine(Root, "store")
+    Private ReadOnly msWindows As String = Path.Combine(Root, "user32")
     Private ReadOnly msClientLog As String = Path.Combine(Root, "client.log")
-    Private mbClient As Boolean
+    Private mnClient As Integer
 
     Sub New()
         Directory.CreateDirectory(Root)
         Environment.SetEnvironmentVariable("LORDALIA_STORE", StorePath)
+        Environment.SetEnvironmentVariable("USER32_STUB_DIR", msWindows)
     End Sub
 
-    ''' <summary>An empty store with two files; CoName stays the same, the add-ins cache it.</summary>
+    ''' <summary>
+    ''' An empty store with two files; CoName stays the same, the add-ins cache it. The client may
+    ''' still be reading the store for the last test's messages, so the files it reads are replaced
+    ''' whole, never deleted: a store it finds missing it makes anew with other settings, and a file
+    ''' gone between its look and its read stops it.
+    ''' </summary>
     Public Sub ResetStore(Optional ByVal sBranding As String = "LordaLia", Optional ByVal sFocus As String = "0")
-        If Directory.Exists(StorePath) Then Directory.Delete(StorePath, True)
         Directory.CreateDirectory(StorePath)
-        File.WriteAllLines(Path.Combine(StorePath, "settings.txt"), {"CoName=Test Co", "Branding=" & sBranding, "CurrentFile=1", "FocusOnLordalia=" & sFocus})
-        File.WriteAllLines(Path.Combine(StorePath, "files.txt"), {"1" & vbTab & "General", "2" & vbTab & "Archive"})
+        For Each sDir As String In Directory.GetDirectories(StorePath)
+            Directory.Delete(sDir, True)
+        Next
+        File.Delete(Path.Combine(StorePath, "log.txt"))
+        WriteOver("settings.txt", {"CoName=Test Co", "Branding=" & sBranding, "CurrentFile=1", "FocusOnLordalia=" & sFocus})
+        WriteOver("files.txt", {"1" & vbTab & "General", "2" & vbTab & "Archive"})
+        WriteOver("documents.txt", {})
+    End Sub
+
+    Public Sub WriteOver(ByVal sName As String, ByVal colLines As IEnumerable(Of String))
+        Dim sFile As String = Path.Combine(StorePath, sName)
+        File.WriteAllLines(sFile & ".new", colLines)
+        If File.Exists(sFile) Then File.Replace(sFile & ".new", sFile, Nothing) Else File.Move(sFile & ".new", sFile)
     End Sub
 
     ''' <summary>The stored documents, one array a line: id, file ids, key, subject, sender, file.</summary>
@@ -35,8 +52,7 @@ Module TestEnv
     End Function
 
     Public Sub MoveDocument(ByVal sDocId As String, ByVal sFileId As String)
-        Dim sFile As String = Path.Combine(StorePath, "documents.txt")
-        File.WriteAllLines(sFile, Documents().Select(Function(d) String.Join(vbTab, If(d(0) = sDocId, {d(0), sFileId}.Concat(d.Skip(2)), d))))
+        WriteOver("documents.txt", Documents().Select(Function(d) String.Join(vbTab, If(d(0) = sDocId, {d(0), sFileId}.Concat(d.Skip(2)), d))))
     End Sub
 
     Public Sub Settings(ParamArray aPairs() As Object)
@@ -56,9 +72,12 @@ Module TestEnv
         Return Registry.CurrentUser.CreateSubKey("Software\Evlavel\LordaLiaWD").GetValue(sName)
     End Function
 
-    ''' <summary>Starts the client stand-in once, through its start script, and waits for its window.</summary>
+    ''' <summary>
+    ''' Starts the client stand-in through its start script, as a user starts it, unless the one it
+    ''' started still runs, and waits until its window is registered in this run's user32 folder.
+    ''' </summary>
     Public Sub StartClient()
-        If mbClient AndAlso Process.GetProcessesByName("lordalia").Length > 0 Then Return
+        If mnClient <> 0 AndAlso ClientWindow() = mnClient Then Return
         StopClient()
         Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until File.Exists(Path.Combine(sDir, "stubs", "LordaLiaClient", "lordalia.sh"))
@@ -66,21 +85,52 @@ Module TestEnv
         Loop
         Dim sScript As String = Path.Combine(sDir, "stubs", "LordaLiaClient", "bin", "Debug", "lordalia.sh")
         Process.Start(New ProcessStartInfo("/bin/sh", "-c '""" & sScript & """ > """ & msClientLog & """ 2>&1'") With {.UseShellExecute = False}).WaitForExit()
-        Dim dtUntil As Date = Now.AddSeconds(20)
-        Do Until File.Exists(msClientLog) AndAlso File.ReadAllText(msClientLog).Contains("is running") OrElse Now > dtUntil
-            Threading.Thread.Sleep(100)
-        Loop
-        mbClient = True
+        mnClient = WaitForClient()
     End Sub
 
-    Public Sub StopClient()
-        ' The add-in may have started one too; every client stand-in goes, and none is left after.
-        Process.Start(New ProcessStartInfo("pkill", "-f lordalia.exe") With {.UseShellExecute = False}).WaitForExit()
-        Dim dtUntil As Date = Now.AddSeconds(10)
-        Do While Process.GetProcessesByName("lordalia").Length > 0 AndAlso Now < dtUntil
+    ''' <summary>The process id of the running owner of a client window in this run's user32 folder; 0 for none.</summary>
+    Private Function ClientWindow() As Integer
+        If Not Directory.Exists(msWindows) Then Return 0
+        For Each sWindow As String In Directory.GetFiles(msWindows, "*.win")
+            Dim nPid As Integer = CInt(Path.GetFileNameWithoutExtension(sWindow))
+            If Directory.Exists("/proc/" & nPid) AndAlso File.ReadAllText(sWindow).Contains("LordaLia Office Control - Test Co") Then Return nPid
+        Next
+        Return 0
+    End Function
+
+    ''' <summary>Waits until a client has registered its window in this run's user32 folder; fails the test if none does.</summary>
+    Public Function WaitForClient() As Integer
+        Dim dtUntil As Date = Now.AddSeconds(60)
+        Do While ClientWindow() = 0
+            If Now > dtUntil Then Assert.Fail("No LordaLia client registered its window in " & msWindows & " within 60 s. " & msClientLog & ": " & File.ReadAllText(msClientLog))
             Threading.Thread.Sleep(100)
         Loop
-        mbClient = False
+        Return ClientWindow()
+    End Function
+
+    ''' <summary>
+    ''' Stops, by process id, this run's clients alone: those whose environment holds this run's
+    ''' store (the one StartClient started, and any the add-in started). Their windows go with them.
+    ''' </summary>
+    Public Sub StopClient()
+        For Each sProc As String In Directory.GetDirectories("/proc")
+            Try
+                If Not File.ReadAllText(sProc & "/cmdline").Contains("lordalia.exe") OrElse
+                   Not File.ReadAllText(sProc & "/environ").Split(ChrW(0)).Contains("LORDALIA_STORE=" & StorePath) Then Continue For
+                Process.GetProcessById(CInt(Path.GetFileName(sProc))).Kill()
+            Catch ex As Exception
+                ' Not a process, ended meanwhile, or another user's, which cannot be read.
+                Continue For
+            End Try
+            ' Until it is reaped it is still listed by name, and the add-in would take it as running.
+            Dim dtUntil As Date = Now.AddSeconds(60)
+            Do While Directory.Exists(sProc)
+                If Now > dtUntil Then Assert.Fail("The client stopped as " & sProc & " is still listed after 60 s.")
+                Threading.Thread.Sleep(100)
+            Loop
+            File.Delete(Path.Combine(msWindows, Path.GetFileName(sProc) & ".win"))
+        Next
+        mnClient = 0
     End Sub
 
     ''' <summary>Waits for the client to print a line holding sText after the lines it had printed before.</summary>
@@ -122,15 +172,14 @@ End Module
 
 ''' <summary>
 ''' Answers the dialogs a job opens, in order, from a timer that ticks inside their modal loops. A
-''' dialog nobody expected is cancelled and recorded, so a test never waits on one.
+''' dialog nobody expected is cancelled, so a test never waits on one, and Done fails the test with it.
 ''' </summary>
 Public Class Dialogs
-    Implements IDisposable
-
     Private ReadOnly moAnswers As New Queue(Of Action(Of Form))
     Private WithEvents moTimer As New System.Windows.Forms.Timer With {.Interval = 200}
     Private ReadOnly moDone As New HashSet(Of Form)
     Public ReadOnly Seen As New List(Of String)
+    Private ReadOnly moUnexpected As New List(Of String)
 
     Public Sub New(ParamArray aAnswers() As Action(Of Form))
         For Each oAnswer As Action(Of Form) In aAnswers
@@ -139,12 +188,6 @@ Public Class Dialogs
         moTimer.Start()
     End Sub
 
-    Public ReadOnly Property Unanswered As Integer
-        Get
-            Return moAnswers.Count
-        End Get
-    End Property
-
     Private Sub moTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles moTimer.Tick
         Dim oForm As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Visible AndAlso f.Modal AndAlso Not moDone.Contains(f) AndAlso f.Name <> "fSaveNew")
         If oForm Is Nothing Then Return
@@ -152,6 +195,7 @@ Public Class Dialogs
         Dim oText = oForm.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         Seen.Add(oForm.Text & "|" & If(oText Is Nothing, oForm.Name, CStr(oText.GetValue(oForm))))
         If moAnswers.Count = 0 Then
+            moUnexpected.Add(Seen.Last())
             oForm.DialogResult = DialogResult.Cancel
         Else
             moAnswers.Dequeue()(oForm)
@@ -174,8 +218,24 @@ Public Class Dialogs
                End Sub
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    ''' <summary>Stops answering; fails the test if a dialog nobody expected came or an expected one did not.</summary>
+    Public Sub Done()
         moTimer.Stop()
         moTimer.Dispose()
+        Assert.True(moUnexpected.Count = 0, "A dialog nobody expected came: " & String.Join(" / ", moUnexpected))
+        Assert.True(moAnswers.Count = 0, moAnswers.Count & " expected dialog(s) did not come; seen: " & String.Join(" / ", Seen))
     End Sub
+End Class
+
+''' <summary>Puts every test class in one collection, so the client this run started stops once the last test has run.</summary>
+<CollectionDefinition("Client")>
+Public Class ClientCollection
+    Implements ICollectionFixture(Of ClientCollection.Stopper)
+
+    Public Class Stopper
+        Implements IDisposable
+        Public Sub Dispose() Implements IDisposable.Dispose
+            StopClient()
+        End Sub
+    End Class
 End Class

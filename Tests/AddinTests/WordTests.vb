@@ -2,6 +2,7 @@ Imports Microsoft.Office.Tools.Ribbon
 Imports Word = Microsoft.Office.Interop.Word
 
 ''' <summary>The Word add-in's jobs, through ThisAddIn and the ribbon's buttons as Word runs them.</summary>
+<Collection("Client")>
 Public Class WordTests
     Private ReadOnly moApp As New Word.Application
     Private moRibbon As NWordAddIn2007.LordaLiaRibbon
@@ -23,8 +24,7 @@ Public Class WordTests
     Private Function Press(ByVal oButton As RibbonButton, ParamArray aAnswers() As Action(Of Form)) As Dialogs
         Dim oDialogs As New Dialogs(aAnswers)
         oButton.PerformClick()
-        oDialogs.Dispose()
-        Assert.Equal(0, oDialogs.Unanswered)
+        oDialogs.Done()
         Return oDialogs
     End Function
 
