@@ -195,6 +195,9 @@ LaunchLordaLia_quit:
 
         If oVKey Is Nothing Then Return Nothing
 
+        ' The parent keys are closed; only the returned key stays open.
+        oHKey.Close()
+        oSW.Close()
         Return oVKey
 
     End Function

@@ -94,6 +94,7 @@ Public Class LordaLiaExcel
             Else
                 bLogSaveTo = False
             End If
+            reg.Close()
         End If
 
         ' Nothing is filed unless a matching window exists in this session.
@@ -126,6 +127,8 @@ Public Class LordaLiaExcel
         Catch ex As Exception
             Return
         End Try
+        ' With no workbook open there is nothing to file.
+        If oWb Is Nothing Then Return
         sPath = oWb.Path
         ' A workbook that was never saved has an empty Path, so it counts as unsaved whatever
         ' Saved says.
@@ -174,9 +177,9 @@ Public Class LordaLiaExcel
         '
         'Now copy the doc to that folder
         Try
-            ' A failed copy is ignored. The check below then files the workbook's own file
-            ' instead.
-            System.IO.File.Copy(oWb.FullName, sSaveToFolder & "\" & sDateSub & sTimeSub & "\" & oWb.Name)
+            ' A copy left by an earlier save in the same second is overwritten. A failed copy is
+            ' ignored, and the check below then files the workbook's own file instead.
+            System.IO.File.Copy(oWb.FullName, sSaveToFolder & "\" & sDateSub & sTimeSub & "\" & oWb.Name, True)
         Catch ex As Exception
 
         End Try
@@ -231,22 +234,23 @@ Public Class LordaLiaExcel
         gnExcelVersion = Val(oA.Version.Substring(0, oA.Version.IndexOf(".")))
 
         reg = GetLordaliaWDRegistryKey()
-        ' If no branding is stored, one is taken from a new DTSling and saved. Any failure leaves
-        ' it empty.
-        gsBranding = reg.GetValue("Branding", "")
+        ' If no branding is stored, or there is no registry key, one is taken from a new DTSling
+        ' and saved. Any failure leaves it empty.
+        gsBranding = If(reg Is Nothing, "", reg.GetValue("Branding", ""))
         If gsBranding = "" Then
             Try
                 Dim oTester As WL.DTSling
                 oTester = New WL.DTSling
                 gsBranding = oTester.Branding()
-                reg.SetValue("Branding", gsBranding)
+                If reg IsNot Nothing Then reg.SetValue("Branding", gsBranding)
                 oTester = Nothing
             Catch ex As Exception
             End Try
         End If
 
-        ' A missing or zero AutoStart value means nothing is launched when the add-in starts.
-        If reg.GetValue("AutoStart", 0) = 0 Then Return
+        ' A missing key, or a missing or zero AutoStart value, means nothing is launched when the
+        ' add-in starts.
+        If reg Is Nothing OrElse reg.GetValue("AutoStart", 0) = 0 Then Return
 
         LaunchLordaLia(False)
 

@@ -99,6 +99,7 @@ Partial Public Class LordaliaOutlook
 
         Catch ex As Exception
             oMailItem = Nothing
+            Exit Sub
         End Try
 
         ' Ok, just do one
@@ -129,6 +130,7 @@ Partial Public Class LordaliaOutlook
 
             Catch ex As Exception
                 MsgBox("Cannot create Attachment Component: " & ex.ToString & ": " & ex.Message)
+                Exit Sub
             End Try
         End If
 
@@ -280,9 +282,8 @@ Partial Public Class LordaliaOutlook
             ' The document ID goes to the found window as a message argument.
             TryToPostMessage(iHWND, 4097, iDocID)
             ' put the DTSling in touch with that window, may be important if there are 2 or more.
+            moDTSling.SetDTWindow(iHWND)
         End If
-
-        moDTSling.SetDTWindow(iHWND)
 
     End Sub
 
@@ -297,6 +298,7 @@ Partial Public Class LordaliaOutlook
 
         Dim iWin1 As Integer
         Dim iWin2 As IntPtr
+        Dim iWinAfter As Integer
 
         Dim oProc As Process
         Dim oCurProc As Process
@@ -372,9 +374,11 @@ Partial Public Class LordaliaOutlook
             End If
 
             Try
-                iWin1 = FindWindowEx(iWin2, iWin1, vbNullString, "LordaLia Office Control - " & msCoName)
+                ' Both titles are searched after the window just skipped.
+                iWinAfter = iWin1
+                iWin1 = FindWindowEx(iWin2, iWinAfter, vbNullString, "LordaLia Office Control - " & msCoName)
                 If iWin1 = 0 Then
-                    iWin1 = FindWindowEx(iWin2, iWin1, vbNullString, "CalveTra Docs - " & msCoName)
+                    iWin1 = FindWindowEx(iWin2, iWinAfter, vbNullString, "CalveTra Docs - " & msCoName)
                 End If
 
             Catch ex As Exception

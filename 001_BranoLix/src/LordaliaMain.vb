@@ -266,6 +266,7 @@ Partial Public Class LordaliaOutlook
                     msgAttachStream.Close()
                     msgAttachStream.Dispose()
                 Catch ex As Exception
+                    If msgAttachStream IsNot Nothing Then msgAttachStream.Dispose()
                     ' An empty path skips both text extraction and file deletion for this
                     ' attachment.
                     strPathToSaveTo = ""
@@ -478,9 +479,9 @@ Public Class LordaliaWord
         If Not System.IO.Directory.Exists(sDirBase & "\" & sDayAndTime) Then System.IO.Directory.CreateDirectory(sDirBase & "\" & sDayAndTime)
 
         Try
-            ' File.Copy does not overwrite, so an existing target or a locked source makes it
-            ' fail. The check below then falls back to the document's own file.
-            System.IO.File.Copy(oDoc.FullName, sDirBase & "\" & sDayAndTime & "\" & oDoc.Name)
+            ' A copy left by an earlier save in the same second is overwritten. A locked source
+            ' makes the copy fail, and the check below then falls back to the document's own file.
+            System.IO.File.Copy(oDoc.FullName, sDirBase & "\" & sDayAndTime & "\" & oDoc.Name, True)
         Catch ex As Exception
         End Try
         If Not System.IO.File.Exists(sDirBase & "\" & sDayAndTime & "\" & oDoc.Name) Then
@@ -561,7 +562,7 @@ Public Class LordaliaWord
             Return 0
         End If
 
-        Dim nRet As Integer, nWnd As Integer
+        Dim nRet As Integer, nWnd As Integer, nAfter As Integer
         ' hWnd and hPid start as zero, so the first FindWindowEx calls search the top-level
         ' windows from the beginning.
         Dim hPid, hWnd As IntPtr
@@ -598,9 +599,10 @@ Public Class LordaliaWord
                 End If
             End If
             Try
-                ' Searching after nWnd moves on to the next top-level window with the same title.
-                nWnd = FindWindowEx(hWnd, nWnd, Nothing, "LordaLia Office Control - " & msCoName)
-                If nWnd = 0 Then nWnd = FindWindowEx(hWnd, nWnd, Nothing, "CalveTra Docs - " & msCoName)
+                ' Searching after nWnd, for either title, moves on to the next top-level window.
+                nAfter = nWnd
+                nWnd = FindWindowEx(hWnd, nAfter, Nothing, "LordaLia Office Control - " & msCoName)
+                If nWnd = 0 Then nWnd = FindWindowEx(hWnd, nAfter, Nothing, "CalveTra Docs - " & msCoName)
             Catch ex As Exception
                 nWnd = 0
             End Try

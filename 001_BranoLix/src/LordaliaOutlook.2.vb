@@ -86,10 +86,13 @@ Partial Public Class LordaliaOutlook
         End Try
 
         If Not ouMailConverted Is Nothing Then
-            ' Only an unsent MailItem stops here, so drafts are never looked up.
+            ' An unsent MailItem stops here, so drafts are never looked up.
             If Not ouMailConverted.Sent Then
                 bMailItem = False
             End If
+        Else
+            ' So does an item that is not a MailItem.
+            bMailItem = False
         End If
 
 
@@ -401,16 +404,20 @@ Partial Public Class LordaliaOutlook
                         If york.IndexOf("@") < 0 Then
 
                             ' Last resort: save the item as a .msg file and read the sender from
-                            ' the parsed file. The file is opened by path and deleted once parsed.
+                            ' the parsed file. The file is opened by path and deleted afterwards,
+                            ' parsed or not.
                             strTempMsgFile = System.IO.Path.GetTempFileName
 
                             ouMailConverted.SaveAs(strTempMsgFile, Microsoft.Office.Interop.Outlook.OlSaveAsType.olMSG)
 
                             oMail = Nothing
                             Try
-                                Dim objFileStream As System.IO.FileStream = System.IO.File.OpenRead(strTempMsgFile)
-                                oMail = New iwantedue.OutlookStorage.Message(objFileStream)
-                                objFileStream.Dispose()
+                                Using objFileStream As System.IO.FileStream = System.IO.File.OpenRead(strTempMsgFile)
+                                    oMail = New iwantedue.OutlookStorage.Message(objFileStream)
+                                End Using
+                            Catch ex As Exception
+                            End Try
+                            Try
                                 System.IO.File.Delete(strTempMsgFile)
                             Catch ex As Exception
                             End Try

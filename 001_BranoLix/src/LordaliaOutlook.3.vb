@@ -58,7 +58,7 @@ Partial Public Class LordaliaOutlook
 
         Dim bDirectFolderTrawl As Boolean = False
         ' Holding Shift when the call is made trawls the whole current folder. The selection is
-        ' never read, so oSelection stays Nothing.
+        ' not read here, so oSelection stays Nothing unless the call is silent.
         If (Control.ModifierKeys And Keys.Shift) Then
             bDirectFolderTrawl = True
         End If
@@ -114,6 +114,8 @@ Partial Public Class LordaliaOutlook
         Else
             bFullMailbox = False
             bDirectFolderTrawl = False
+            ' Shift skipped reading the selection above, so it is read now.
+            If oSelection Is Nothing Then oSelection = oExplr.Selection
         End If
 
         ' Dropping the selection makes every later step use the current folder's items.
@@ -479,12 +481,15 @@ Partial Public Class LordaliaOutlook
                             oMailItem.SaveAs(sFileName, Outlook.OlSaveAsType.olMSG)
                             Dim oMsg As IOL.Message = Nothing
                             Try
-                                Dim oSr As System.IO.FileStream = System.IO.File.OpenRead(sFileName)
-                                oMsg = New IOL.Message(oSr)
-                                oSr.Dispose()
-                                System.IO.File.Delete(sFileName)
+                                Using oSr As System.IO.FileStream = System.IO.File.OpenRead(sFileName)
+                                    oMsg = New IOL.Message(oSr)
+                                End Using
                             Catch ex As Exception
 
+                            End Try
+                            Try
+                                System.IO.File.Delete(sFileName)
+                            Catch ex As Exception
                             End Try
                             If oMsg IsNot Nothing Then
                                 Try
@@ -496,6 +501,7 @@ Partial Public Class LordaliaOutlook
                                 Catch ex As Exception
 
                                 End Try
+                                oMsg.Dispose()
                             End If
                         End If
                     End If
@@ -545,12 +551,15 @@ Partial Public Class LordaliaOutlook
                             oMailItem.SaveAs(sFileName, Outlook.OlSaveAsType.olMSG)
                             Dim oMsg As IOL.Message = Nothing
                             Try
-                                Dim oSr As System.IO.FileStream = System.IO.File.OpenRead(sFileName)
-                                oMsg = New IOL.Message(oSr)
-                                oSr.Dispose()
-                                System.IO.File.Delete(sFileName)
+                                Using oSr As System.IO.FileStream = System.IO.File.OpenRead(sFileName)
+                                    oMsg = New IOL.Message(oSr)
+                                End Using
                             Catch ex As Exception
 
+                            End Try
+                            Try
+                                System.IO.File.Delete(sFileName)
+                            Catch ex As Exception
                             End Try
                             If oMsg IsNot Nothing Then
                                 Try
@@ -558,6 +567,7 @@ Partial Public Class LordaliaOutlook
                                 Catch ex As Exception
 
                                 End Try
+                                oMsg.Dispose()
                             End If
                         End If
 

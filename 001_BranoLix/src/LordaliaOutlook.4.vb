@@ -195,22 +195,26 @@ Partial Public Class LordaliaOutlook
 
                 Dim oMsgMSG As iwantedue.OutlookStorage.Message = Nothing
                 ' If opening or parsing the saved .msg throws, it is retried from a copy under a
-                ' temp name. An exception in this retry is not caught and leaves the whole Sub.
+                ' temp name. An exception in this retry is not caught and leaves the whole Sub,
+                ' after the copy is deleted.
                 Try
-                    Dim oStream As Stream = System.IO.File.OpenRead(sMsgPath)
-                    oMsgMSG = New iwantedue.OutlookStorage.Message(oStream)
-                    oStream.Dispose()
+                    Using oStream As Stream = System.IO.File.OpenRead(sMsgPath)
+                        oMsgMSG = New iwantedue.OutlookStorage.Message(oStream)
+                    End Using
                     sFrom = oMsgMSG.FromAddressNOLDAP
                     lisRecips = oMsgMSG.Recipients
                 Catch ex1 As Exception
                     Dim sTFile As String = System.IO.Path.GetTempFileName()
-                    System.IO.File.Copy(sMsgPath, sTFile, True)
-                    Dim oStream As Stream = System.IO.File.OpenRead(sTFile)
-                    oMsgMSG = New iwantedue.OutlookStorage.Message(oStream)
-                    oStream.Dispose()
-                    sFrom = oMsgMSG.FromAddressNOLDAP
-                    lisRecips = oMsgMSG.Recipients
-                    System.IO.File.Delete(sTFile)
+                    Try
+                        System.IO.File.Copy(sMsgPath, sTFile, True)
+                        Using oStream As Stream = System.IO.File.OpenRead(sTFile)
+                            oMsgMSG = New iwantedue.OutlookStorage.Message(oStream)
+                        End Using
+                        sFrom = oMsgMSG.FromAddressNOLDAP
+                        lisRecips = oMsgMSG.Recipients
+                    Finally
+                        System.IO.File.Delete(sTFile)
+                    End Try
                 End Try
 
                 If oMsgMSG IsNot Nothing Then
@@ -360,7 +364,7 @@ Partial Public Class LordaliaOutlook
                                 Dim sUse As String = ""
                                 If gnOutlookVersion < 12 Then
 
-                                    sUse = RemoveEmailBrackets(ao.AddressEntry.Address)
+                                    If ao.AddressEntry IsNot Nothing Then sUse = RemoveEmailBrackets(ao.AddressEntry.Address)
 
                                 Else
                                     If ao.AddressEntry IsNot Nothing Then
@@ -808,11 +812,12 @@ Partial Public Class LordaliaOutlook
 
             If bDelDefault Then
                 For Each oMsg As Outlook.MailItem In colItemsAtt
-                    ' Delete is called up to ten times per item, with message pumping after each
-                    ' failure.
+                    ' Delete is tried up to ten times per item, with message pumping after each
+                    ' failure, until it succeeds.
                     For nTry As Integer = 0 To 9
                         Try
                             oMsg.Delete()
+                            Exit For
                         Catch ex2 As Exception
                             System.Windows.Forms.Application.DoEvents()
                         End Try

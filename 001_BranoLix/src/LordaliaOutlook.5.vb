@@ -246,8 +246,11 @@ Partial Public Class LordaliaOutlook
       End If
 
       oStream = File.Open(strSaveAs, FileMode.Create, FileAccess.Write)
-      oStream.Write(oAtt.Data, 0, oAtt.Data.Length)
-      oStream.Close()
+      Try
+        oStream.Write(oAtt.Data, 0, oAtt.Data.Length)
+      Finally
+        oStream.Close()
+      End Try
       oStream.Dispose()
       oStream = Nothing
     Next i
@@ -284,6 +287,7 @@ Partial Public Class LordaliaOutlook
       Catch ex As Exception
         ' A failed save is shown to the user and the loop goes on with the next attachment.
         MsgBox(ex.Message.ToString)
+        Continue For
       End Try
 
       Dim sText As String = ""
@@ -305,10 +309,10 @@ Partial Public Class LordaliaOutlook
         Catch ex As Exception
         End Try
       Else
-        Dim oMemory As System.IO.Stream
-        oMemory = File.OpenRead(strSaveAs)
-        Dim oMsg As New iwantedue.OutlookStorage.Message(oMemory)
-        oMemory.Dispose()
+        Dim oMsg As iwantedue.OutlookStorage.Message
+        Using oMemory As System.IO.Stream = File.OpenRead(strSaveAs)
+          oMsg = New iwantedue.OutlookStorage.Message(oMemory)
+        End Using
         sText = GetMessageText(Nothing, oMsg, "")
         oMsg.Dispose()
         oMsg = Nothing
@@ -375,11 +379,14 @@ Partial Public Class LordaliaOutlook
 
     Dim oRTF As KHDTSearch.Converter = New KHDTSearch.Converter
     Dim strTempFile As String = ""
+    Dim strTempBase As String = ""
     If sBodyRTF <> "" Then
       Dim msgFinal As StringBuilder = New StringBuilder(sBodyRTF)
       ' The converter reads from a file, so the RTF is written to a temp .rtf and deleted after
-      ' conversion; a failed delete is ignored.
-      strTempFile = Path.GetTempFileName & ".rtf"
+      ' conversion, with the empty file GetTempFileName made for its name; a failed delete is
+      ' ignored.
+      strTempBase = Path.GetTempFileName
+      strTempFile = strTempBase & ".rtf"
       Dim fsFinal As System.IO.StreamWriter = New StreamWriter(strTempFile)
       fsFinal.Write(msgFinal.ToString)
       fsFinal.Dispose()
@@ -395,6 +402,7 @@ Partial Public Class LordaliaOutlook
     oRTF = Nothing
     Try
       File.Delete(strTempFile)
+      File.Delete(strTempBase)
     Catch ex As Exception
     End Try
 
@@ -468,7 +476,7 @@ Partial Public Class LordaliaOutlook
 
     Dim sSent As String
     Try
-      sSent = oMsg.ReceivedOrSentTime.ToString("dd MMM yyyy hh:mm:ss")
+      sSent = oMsg.ReceivedOrSentTime.ToString("dd MMM yyyy HH:mm:ss")
     Catch ex As Exception
       sSent = ""
     End Try

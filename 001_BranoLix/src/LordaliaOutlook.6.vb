@@ -38,7 +38,7 @@ Partial Public Class LordaliaOutlook
             Else
                 ' Anything other than letters, digits and . : ; _ # becomes a numeric reference. A
                 ' space gives "&#32;" and "<" gives "&#60;".
-                strTemp = strTemp & "&#" & Asc(sChar) & ";"
+                strTemp = strTemp & "&#" & AscW(sChar) & ";"
             End If
         Next
 
@@ -99,15 +99,17 @@ Partial Public Class LordaliaOutlook
 
         If bAmDone Then
 
-            ' This For Each reuses oMail, so when a match is found it is the matched sent item,
+            ' This For Each sets oMail, so when a match is found it is the matched sent item,
             ' not the one just added, that gets filed below. If nothing matches, bAmDone stays
             ' True and nothing is filed.
-            For Each oMail In oExistingItems
+            For Each oItem As Object In oExistingItems
 
-                ' The search ends at the first item dated before today (a positive day
-                ' difference), and items after it are not checked.
+                ' Items that are not mails, and items dated before today (a positive day
+                ' difference), are skipped; the folder is in no set order.
+                If Not TypeOf oItem Is Outlook.MailItem Then Continue For
+                oMail = oItem
                 If DateDiff(DateInterval.Day, oMail.CreationTime, Now) > 0 Then
-                    Exit For
+                    Continue For
                 End If
                 If oMail.Subject = sGivenSubject Then
                     If Math.Abs(DateDiff(DateInterval.Second, dGivenCreationDateTime, oMail.CreationTime)) <= 5 Then

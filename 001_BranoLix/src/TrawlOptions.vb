@@ -108,17 +108,15 @@ Public Class TrawlOptions
         Dim oReg As Microsoft.Win32.RegistryKey
 
         'allow the user to not be asked again as to whether we want to process the full mailbox - in the case of Oct 2011 Exchange issue
+        ' Without the registry key nothing is kept, but the choices still apply to this run.
         oReg = GetLordaliaWDRegistryKey()
-        If oReg Is Nothing Then
-            Exit Sub
-        End If
 
-        If chkNotAgain.Checked Then
+        If oReg IsNot Nothing AndAlso chkNotAgain.Checked Then
             'save to registry the don't ask again
             oReg.SetValue("DoNotAskTrawl", 1, RegistryValueKind.DWord)
         End If
 
-        If chkRetain.Checked Then
+        If oReg IsNot Nothing AndAlso chkRetain.Checked Then
             If chkInputTolerance.Checked Then
                 oReg.SetValue("TrawlInputTolerance", 1, RegistryValueKind.DWord)
             Else

@@ -106,6 +106,7 @@ Friend Class fAbout
             Catch ex As Exception
                 MsgBox(ex.ToString & " - " & ex.Message)
             End Try
+            hk.Close()
 
         Else ' eof - if there is a hives then there is some write permission and registry settings will take
             MsgBox("Please note that the settings you have chosen cannot be saved. This is most likely caused by you not having sufficient rights to write to the HKEY_LOCAL_USER\Software\Evlavel section of your Registry. Please ask your IT Support to correct this for you.")
@@ -176,9 +177,12 @@ Friend Class fAbout
             nMinimWidth = hk.GetValue("imgminwidth", 150)
             nMinimHight = hk.GetValue("imgminheight", 70)
 
-            ' This write is inside the Try. If the key can be read but not written, every value
-            ' read above is still replaced by its default.
-            hk.SetValue("Branding", msBranding)
+            ' A key that can be read but not written keeps the values read above.
+            Try
+                hk.SetValue("Branding", msBranding)
+            Catch ex As Exception
+            End Try
+            hk.Close()
         Catch ex As Exception
             ' some default values
             LogSaveTo = 0

@@ -29,7 +29,6 @@ Friend Class fQuestion
         Dim oReg As RegistryKey
 
         oReg = GetLordaliaWDRegistryKey()
-        If oReg Is Nothing Then Exit Sub
 
         mlCancelled = 0
 
@@ -39,14 +38,14 @@ Friend Class fQuestion
             mlDelete = 0
         End If
 
-        ' A failed registry write is ignored, and the choice still applies to this run through
-        ' DoDelete.
+        ' A failed registry write, or a missing key, is ignored, and the choice still applies to
+        ' this run through DoDelete.
         Try
-            If Me.chkDoNotAsk.Checked Then
+            If oReg IsNot Nothing AndAlso Me.chkDoNotAsk.Checked Then
                 oReg.SetValue("DoNotAsk", 1, RegistryValueKind.DWord)
             End If
 
-            If Me.chkRetain.Checked Then
+            If oReg IsNot Nothing AndAlso Me.chkRetain.Checked Then
                 ' DeleteDefault is stored as the same 1/0 value, and New reads it back to preset
                 ' the delete box.
                 oReg.SetValue("DeleteDefault", mlDelete, RegistryValueKind.DWord)

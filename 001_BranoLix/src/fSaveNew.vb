@@ -20,7 +20,8 @@ Public Class fSaveNew
         Try
             oDO.SaveItemsToLordalia(Me.colItems, Me.bSentItemsFolder, 0)
         Catch ex As Exception
-            'do nothing
+            ' The user is told that the mails were not all saved.
+            MsgBox(ex.Message)
         End Try
 
         Me.Close()

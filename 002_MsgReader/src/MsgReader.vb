@@ -5,14 +5,14 @@ Public Class MsgReader
     Private mstrBody As String
     Private mstrRTFBody As String
     Private mstrHTMLBody As String
-    Private mstrRecipientTypes() As String
-    Private mstrRecipientNames() As String
-    Private mstrRecipientEmails() As String
+    Private mstrRecipientTypes(-1) As String
+    Private mstrRecipientNames(-1) As String
+    Private mstrRecipientEmails(-1) As String
     Private mblnAllowWordHTML As Boolean
     Private mstrFileName As String
     Private mstrTempGuid As String
-    Private mstrAttachments() As String
-    Private mstrAttachmentContentIDs() As String
+    Private mstrAttachments(-1) As String
+    Private mstrAttachmentContentIDs(-1) As String
     Private mstrTempLocation As String
     Private mstrHTMLTempLocation As String
     Private mstrFrom As String
@@ -55,11 +55,11 @@ Public Class MsgReader
             mstrFileName = sFileName
         End If
 
-        Erase mstrRecipientTypes
-        Erase mstrRecipientNames
-        Erase mstrRecipientEmails
-        Erase mstrAttachments
-        Erase mstrAttachmentContentIDs
+        ReDim mstrRecipientTypes(-1)
+        ReDim mstrRecipientNames(-1)
+        ReDim mstrRecipientEmails(-1)
+        ReDim mstrAttachments(-1)
+        ReDim mstrAttachmentContentIDs(-1)
 
         bLoadMethod2 = False
         Try
@@ -90,10 +90,11 @@ Public Class MsgReader
             '       $  https://msdn.microsoft.com/en-us/library/c6cfw35a.aspx
 
             bLoadMethod2 = False
+            Dim tempMSGpath As String = ""
             Try
                 ' GetTempFileName creates an empty file. Copy with overwrite replaces it, and the
                 ' copy is opened instead of the original.
-                Dim tempMSGpath As String = System.IO.Path.GetTempFileName
+                tempMSGpath = System.IO.Path.GetTempFileName
                 System.IO.File.Copy(sFileName, tempMSGpath, True)
                 iostream = IO.File.OpenRead(tempMSGpath)
                 'Create the Outlook Storage object
@@ -110,6 +111,7 @@ Public Class MsgReader
 
                 'This file formt caused an error
                 If msg IsNot Nothing Then Try : msg.Dispose() : Catch : End Try : msg = Nothing
+                If tempMSGpath <> "" Then Try : System.IO.File.Delete(tempMSGpath) : Catch : End Try
                 bLoadMethod2 = True
             End Try
         End If
@@ -509,9 +511,9 @@ Public Class MsgReader
                 iFile.Close()
                 iFile.Dispose()
 
-                ' Only the prefixed, sanitized name relative to the temp folder is stored.
+                ' Only the name of the file written, relative to the temp folder, is stored.
                 ' SetHTMLImages prepends mstrHTMLTempLocation to it.
-                mstrAttachments(l) = (strTempGuid & "_" & MakeFilePathSafe(objAttachment.Filename))
+                mstrAttachments(l) = Mid(strAttachTempFile, InStrRev(strAttachTempFile, "\") + 1)
                 mstrAttachmentContentIDs(l) = objAttachment.ContentId
                 mcolTempFiles.Add(strAttachTempFile)
 
@@ -657,6 +659,8 @@ Public Class MsgReader
                 swOutFile.Dispose()
                 sb = Nothing
 
+                mcolTempFiles.Add(strFileName)
+
                 FileConverter.InputFile = strFileName
             End If
         End If
@@ -773,8 +777,7 @@ Public Class MsgReader
 
     ''' <summary>
     ''' Every character except space, CR, LF, ASCII letters and digits becomes a numeric reference,
-    ''' so "&amp;" gives "&amp;#38;". The number comes from Asc, which uses the current ANSI code
-    ''' page rather than the Unicode value.
+    ''' so "&amp;" gives "&amp;#38;". The number is the character's Unicode value.
     ''' </summary>
     Private Function ConvertPlaintextToHTML(ByVal strOrg As String) As String
 
@@ -801,7 +804,7 @@ Public Class MsgReader
             ElseIf strChar >= "0" And strChar <= "9" Then
                 strtemp = strtemp & strChar
             Else
-                strtemp = strtemp & "&#" & Asc(strChar) & ";"
+                strtemp = strtemp & "&#" & AscW(strChar) & ";"
             End If
         Next
 
@@ -875,7 +878,7 @@ Public Class MsgReader
         Catch ex As Exception
         End Try
 
-        If lStart > 0 AndAlso lEnd > 0 Then
+        If lStart >= 0 AndAlso lEnd > 0 Then
             strWork = strWork.Substring(lStart + 1, lEnd - lStart - 1)
         End If
 
@@ -891,7 +894,7 @@ Public Class MsgReader
         Catch ex As Exception
         End Try
 
-        If lStart > 0 AndAlso lEnd > 0 Then
+        If lStart >= 0 AndAlso lEnd > 0 Then
             strWork = strWork.Substring(lStart + 1, lEnd - lStart - 1)
         End If
 
@@ -907,7 +910,7 @@ Public Class MsgReader
         Catch ex As Exception
         End Try
 
-        If lStart > 0 AndAlso lEnd > 0 Then
+        If lStart >= 0 AndAlso lEnd > 0 Then
             strWork = strWork.Substring(lStart + 1, lEnd - lStart - 1)
         End If
 
@@ -923,7 +926,7 @@ Public Class MsgReader
         Catch ex As Exception
         End Try
 
-        If lStart > 0 AndAlso lEnd > 0 Then
+        If lStart >= 0 AndAlso lEnd > 0 Then
             strWork = strWork.Substring(lStart + 1, lEnd - lStart - 1)
         End If
         Return strWork

@@ -153,6 +153,9 @@ Public Class LordaLiaRibbon
                     Return My.Resources.DownArr
                 Case "UpArr"
                     Return My.Resources.UpArr
+                ' GetCustomUI rebrands the "LordaLia" image name with the labels.
+                Case Globals.ThisAddIn.moDL.Branding()
+                    Return My.Resources.DTTickBoxesWhite64
                 ' An unknown name gets a blank 32x32 bitmap rather than no image.
                 Case Else
                     Return New Bitmap(32, 32)

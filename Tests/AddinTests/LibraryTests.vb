@@ -14,6 +14,8 @@ Public Class LibraryTests
     Public Sub ExcelFilesASavedWorkbookButNotAnUnsavedOneAnsweredNo()
         Dim oApp As New Excel.Application
         Dim oExcel As New BranoLix.LordaLiaExcel("1.0", oApp)
+        ' With no workbook open there is nothing to file.
+        oExcel.SaveToLordaLia()
         oApp.Add()
         Dim oDialogs As New Dialogs(Dialogs.Reply(MsgBoxResult.No), Dialogs.Reply(MsgBoxResult.Ok))
         oExcel.SaveToLordaLia()
@@ -44,13 +46,14 @@ Public Class LibraryTests
     Public Sub LoadFileReadsTheMailAndBuildsHtmlFromRtfWithTheHeader()
         Dim oReader As New MsgReader.MsgReader With {.TempGuid = Guid.NewGuid.ToString("N"), .IncludeHeader = True}
         ' The reader takes Windows paths (it cuts the file name at the last "\"); MONO_IOMAP maps them.
-        oReader.LoadFile(MakeMsg("Rtf mail", "alice@example.com", "Alice", "Plain", "{\rtf1\ansi Hello {\b bold} world\par}", Nothing, {"a:b?.txt"}).Replace("/", "\"))
-        Assert.Equal({"Rtf mail", "Alice", "alice@example.com"}, {oReader.Subject, oReader.Sender, oReader.SenderAddress})
+        oReader.LoadFile(MakeMsg("Rtf mail Ж", "alice@example.com", "Alice", "Plain", "{\rtf1\ansi Hello {\b bold} world\par}", Nothing, {"a:b?.txt"}).Replace("/", "\"))
+        Assert.Equal({"Rtf mail Ж", "Alice", "alice@example.com"}, {oReader.Subject, oReader.Sender, oReader.SenderAddress})
         Assert.Equal({"To", "To Person", "to@example.com", "CC", "cc@example.com"},
                      {oReader.RecipientType(0), oReader.RecipientName(0), oReader.RecipientEmail(0), oReader.RecipientType(1), oReader.RecipientEmail(1)})
         Assert.EndsWith("_a_b_.txt", oReader.AttachmentFile(0))
         Assert.Contains("bold", oReader.HTMLBody)
         Assert.Contains("<!-- field: Sender -->", oReader.HTMLBody)
+        Assert.Contains("Rtf mail &#1046;", oReader.HTMLBody)
         oReader.ClearTempFiles()
     End Sub
 
@@ -72,7 +75,9 @@ Public Class LibraryTests
         Dim sFile As String = Path.Combine(Root, "not-a-mail.msg")
         File.WriteAllText(sFile, "just text")
         Dim oReader As New MsgReader.MsgReader
+        Assert.Equal({0L, 0L}, {oReader.AttachmentCount, oReader.RecipientCount})
         oReader.LoadFile(sFile)
         Assert.Equal({"", ""}, {oReader.Subject, oReader.Body})
+        Assert.Equal({0L, 0L}, {oReader.AttachmentCount, oReader.RecipientCount})
     End Sub
 End Class

@@ -125,6 +125,7 @@ Public Class OutlookTests
         Dim sXml As String = moRibbon.GetCustomUI("Microsoft.Outlook.Explorer")
         Assert.Contains("label=""Save to CalveTra""", sXml)
         Assert.Contains("label=""CalveTra""", sXml)
+        Assert.Equal(64, CType(CallByName(moRibbon, "GetImage", CallType.Method, "CalveTra"), System.Drawing.Bitmap).Width)
         Assert.Equal("CalveTra", Setting("Branding"))
         ResetStore()
         FiledMail("brand back")
@@ -306,13 +307,17 @@ Public Class OutlookTests
     Public Sub FilingKeyIsSentTimeAndSenderAddressCutAt64()
         Dim oInbox As Outlook.MAPIFolder = moApp.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
         Dim sLong As String = New String("x"c, 60) & "@example.com"
-        Dim aMails() As Outlook.MailItem = {oInbox.Receive(MakeMsg("brackets", "Bob Smith <bob@example.com>", "Bob Smith")),
+        Dim aMails() As Outlook.MailItem = {oInbox.Receive(MakeMsg("brackets Ж", "Bob Smith <bob@example.com>", "Bob Smith")),
                                             oInbox.Receive(MakeMsg("no address", "", "Nobody Known")),
                                             oInbox.Receive(MakeMsg("long", sLong, "Long"))}
         SelectMails(aMails)
         Press("SaveToLordaLia")
-        Assert.Equal({"20240304050607bob@example.com", "20240304050607Nobody Known", "20240304050607" & sLong.Substring(0, 50)},
+        Assert.Equal({"20240304170607bob@example.com", "20240304170607Nobody Known", "20240304170607" & sLong.Substring(0, 50)},
                      Documents().Select(Function(d) d(2)))
+        ' The header of the filed HTML gives the afternoon time and the subject's Unicode value.
+        Dim sHtml As String = File.ReadAllText(Path.Combine(StorePath, "docs", "1", Path.ChangeExtension(Documents()(0)(5), ".html")))
+        Assert.Contains("2024&#32;17:06:07", sHtml)
+        Assert.Contains("brackets&#32;&#1046;", sHtml)
         ' Check filing builds the same keys, so it finds each of them again.
         For Each oMail As Outlook.MailItem In aMails
             oMail.UserProperties("LordaLiaDocID").Delete()

@@ -160,7 +160,7 @@ Module TestEnv
             oMail.BodyText = sBodyText
             If sBodyRtf IsNot Nothing Then oMail.BodyRtf = sBodyRtf
             If sBodyHtml IsNot Nothing Then oMail.BodyHtml = sBodyHtml
-            oMail.SentOn = New Date(2024, 3, 4, 5, 6, 7)
+            oMail.SentOn = New Date(2024, 3, 4, 17, 6, 7)
             For Each sAtt As String In If(aAttachments, New String() {})
                 oMail.Attachments.Add(New MemoryStream(Text.Encoding.UTF8.GetBytes("text of " & sAtt)), sAtt)
             Next

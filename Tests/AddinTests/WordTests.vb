@@ -68,8 +68,7 @@ Public Class WordTests
         Assert.Empty(Documents())
         Press(moRibbon.btnAddToLordalia, Dialogs.Reply(MsgBoxResult.No))
         Assert.Equal("saved text", File.ReadAllText(Path.Combine(StorePath, "docs", "1", "Letter.docx")))
-        ' The copy folder is named to the second: the next press must come in the next second.
-        Threading.Thread.Sleep(1100)
+        ' A copy left in the same second by the last press is replaced by the document as saved now.
         Press(moRibbon.btnAddToLordalia, Dialogs.Reply(MsgBoxResult.Yes))
         Assert.True(oDoc.Saved)
         Assert.Equal("saved text more", File.ReadAllText(Path.Combine(StorePath, "docs", "2", "Letter.docx")))
