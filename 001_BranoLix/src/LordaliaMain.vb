@@ -533,22 +533,22 @@ Public Class LordaliaWord
         Dim oDTKey As Microsoft.Win32.RegistryKey
         oDTKey = GetLordaliaWDRegistryKey()
 
-        ' Unlike SaveToLordaLia, this code needs the registry key to exist.
-        gsBranding = oDTKey.GetValue("Branding", "")
+        ' Without the registry key the branding comes from a temporary sling and nothing is launched.
+        gsBranding = If(oDTKey Is Nothing, "", oDTKey.GetValue("Branding", ""))
         ' Empty branding is taken from a temporary sling and stored. If that fails, the branding
         ' stays empty.
         If gsBranding = "" Then
             Try
                 Dim oDTSling As New WL.DTSling
                 gsBranding = oDTSling.Branding
-                oDTKey.SetValue("Branding", gsBranding)
+                If oDTKey IsNot Nothing Then oDTKey.SetValue("Branding", gsBranding)
                 oDTSling = Nothing
             Catch ex As Exception
             End Try
         End If
 
         ' LordaLia is launched at startup only when AutoStart is nonzero.
-        If oDTKey.GetValue("AutoStart", 0) = 0 Then Exit Sub
+        If oDTKey Is Nothing OrElse oDTKey.GetValue("AutoStart", 0) = 0 Then Exit Sub
 
         'start DT in case we need it
         LaunchLordaLia(False)

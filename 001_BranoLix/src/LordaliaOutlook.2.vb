@@ -495,9 +495,12 @@ Partial Public Class LordaliaOutlook
 
                         oMail = Nothing
                         Try
-                            Dim objFileStream As System.IO.FileStream = System.IO.File.OpenRead(strTempMsgFile)
-                            oMail = New iwantedue.OutlookStorage.Message(objFileStream)
-                            objFileStream.Dispose()
+                            Using objFileStream As System.IO.FileStream = System.IO.File.OpenRead(strTempMsgFile)
+                                oMail = New iwantedue.OutlookStorage.Message(objFileStream)
+                            End Using
+                        Catch ex As Exception
+                        End Try
+                        Try
                             System.IO.File.Delete(strTempMsgFile)
                         Catch ex As Exception
                         End Try

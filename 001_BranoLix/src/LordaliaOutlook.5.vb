@@ -40,20 +40,20 @@ Partial Public Class LordaliaOutlook
     regKey = GetLordaliaWDRegistryKey()
 
     ' Branding is read from DTSling only once and then cached in the registry; if that fails it
-    ' stays "" and is retried on the next start.
-    gsBranding = regKey.GetValue("Branding", "")
+    ' stays "" and is retried on the next start. Without the registry key nothing is cached.
+    gsBranding = If(regKey Is Nothing, "", regKey.GetValue("Branding", ""))
     If gsBranding = "" Then
       Try
         Dim o As New WL.DTSling
         gsBranding = o.Branding
-        regKey.SetValue("Branding", gsBranding)
+        If regKey IsNot Nothing Then regKey.SetValue("Branding", gsBranding)
         o = Nothing
       Catch
       End Try
     End If
 
-    ' A missing or zero AutoStart value leaves LordaLia unlaunched.
-    If regKey.GetValue("AutoStart", 0) = 0 Then
+    ' A missing key, or a missing or zero AutoStart value, leaves LordaLia unlaunched.
+    If regKey Is Nothing OrElse regKey.GetValue("AutoStart", 0) = 0 Then
       Exit Sub
     End If
     LaunchLordaLia(False)
