@@ -16,20 +16,21 @@ Partial Public Class LordaliaOutlook
 
         Dim oKey As Microsoft.Win32.RegistryKey
         oKey = GetLordaliaWDRegistryKey()
+        ' A missing key gives the same defaults as missing values.
         Dim nRegistryValue As Integer
-        nRegistryValue = oKey.GetValue("DoNotAskTrawl", 0)
+        nRegistryValue = If(oKey Is Nothing, 0, oKey.GetValue("DoNotAskTrawl", 0))
         If nRegistryValue = 1 Then
             bDoNotAskTrawl = False
         Else
             bDoNotAskTrawl = True
         End If
-        nRegistryValue = oKey.GetValue("TrawlInputTolerance", 1)
+        nRegistryValue = If(oKey Is Nothing, 1, oKey.GetValue("TrawlInputTolerance", 1))
         If nRegistryValue = 1 Then
             bTrawlInputTolerance = False
         Else
             bTrawlInputTolerance = True
         End If
-        nRegistryValue = oKey.GetValue("TrawlAlwaysFullMailbox", 0)
+        nRegistryValue = If(oKey Is Nothing, 0, oKey.GetValue("TrawlAlwaysFullMailbox", 0))
         If nRegistryValue = 1 Then
             bTrawlAlwaysFullMailbox = True
         Else

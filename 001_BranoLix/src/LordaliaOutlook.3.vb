@@ -27,9 +27,9 @@ Partial Public Class LordaliaOutlook
         Dim lTemp As Int32, lCount As Int32, lMailCount As Int32
 
         oLordaliaSettings = GlobalProcedures.GetLordaliaWDRegistryKey()
-        ' Only a stored value of 1 hides the options dialog. A missing value defaults to 0, so the
-        ' dialog is shown.
-        lTemp = CInt(oLordaliaSettings.GetValue("DoNotAskTrawl", 0))
+        ' Only a stored value of 1 hides the options dialog. A missing value, or key, defaults to 0,
+        ' so the dialog is shown.
+        lTemp = CInt(If(oLordaliaSettings Is Nothing, 0, oLordaliaSettings.GetValue("DoNotAskTrawl", 0)))
         Dim bShowTrawlDialog As Boolean
         If lTemp = 1 Then
             bShowTrawlDialog = False
@@ -37,14 +37,14 @@ Partial Public Class LordaliaOutlook
             bShowTrawlDialog = True
         End If
         ' With the default value of 1, bNoInput is False. Any other stored value sets it.
-        lTemp = CInt(oLordaliaSettings.GetValue("TrawlInputTolerance", 1))
+        lTemp = CInt(If(oLordaliaSettings Is Nothing, 1, oLordaliaSettings.GetValue("TrawlInputTolerance", 1)))
         If lTemp = 1 Then
             bNoInput = False
         Else
             bNoInput = True
         End If
         ' Only a stored value of 1 makes the trawl use the whole current folder by default.
-        lTemp = CInt(oLordaliaSettings.GetValue("TrawlAlwaysFullMailbox", 0))
+        lTemp = CInt(If(oLordaliaSettings Is Nothing, 0, oLordaliaSettings.GetValue("TrawlAlwaysFullMailbox", 0)))
         If lTemp = 1 Then
             bFullMailbox = True
         Else
