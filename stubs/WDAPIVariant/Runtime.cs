@@ -1,5 +1,5 @@
 // Stand-in for the WinDev runtime (WDAPIVariant: CClasseWDL, WDClasse) that the generated wrappers
-// in 004_WL call. The runtime and the component library DTSling.WDL it loads are not to be had;
+// in WL call. The runtime and the component library DTSling.WDL it loads are not to be had;
 // here a "library" is the set of classes in the namespace WDAPIVariant.DTSlingWDL, and a call goes
 // to the method of the same name with the parameters queued since PrepareAppel.
 using System;
