@@ -239,11 +239,11 @@ Public Class LordaLiaExcel
         gsBranding = If(reg Is Nothing, "", reg.GetValue("Branding", ""))
         If gsBranding = "" Then
             Try
-                Dim oTester As WL.DTSling
-                oTester = New WL.DTSling
-                gsBranding = oTester.Branding()
+                Dim oDTSling As WL.DTSling
+                oDTSling = New WL.DTSling
+                gsBranding = oDTSling.Branding()
                 If reg IsNot Nothing Then reg.SetValue("Branding", gsBranding)
-                oTester = Nothing
+                oDTSling = Nothing
             Catch ex As Exception
             End Try
         End If
@@ -261,19 +261,13 @@ Public Class LordaLiaExcel
     ''' the same Windows session as Excel, or 0 if there is none.
     ''' </summary>
     Public Function GetLordaLiaWindow() As Integer
-        Dim lPid As Integer
         Dim lhWnd As Integer
         Dim lhWndAfter As IntPtr
         Dim lProcessId As IntPtr
         Dim lRes As Integer
         Dim ex As System.Exception
-        Dim processes() As System.Diagnostics.Process
         Dim oThisProcess As System.Diagnostics.Process
         Dim otProcess As System.Diagnostics.Process
-        Dim lhWndError As System.Exception
-        Dim lhWndAfterError As System.Exception
-        Dim lWindowThreadProcessIdError As System.Exception
-        Dim lProcessGetProcessByIdError As System.Exception
 
 
         If LaunchLordaLia(True) = False Then Return 0

@@ -226,7 +226,7 @@ Partial Public Class LordaliaOutlook
         Dim strPathToSaveTo As String
         Dim objAttach As iwantedue.OutlookStorage.Attachment
         Dim objOLAttach As Outlook.Attachment
-        Dim frk As KHDTSearch.TextExtractor
+        Dim oExtractor As KHDTSearch.TextExtractor
         Dim msgAttachStream As FileStream
         Dim msgAttach As iwantedue.OutlookStorage.Message
         Dim imsg As Long
@@ -273,13 +273,13 @@ Partial Public Class LordaliaOutlook
                 End Try
                 If strPathToSaveTo <> "" Then
                     Try
-                        frk = New KHDTSearch.TextExtractor
-                        frk.InputFile = strPathToSaveTo
-                        frk.Execute()
+                        oExtractor = New KHDTSearch.TextExtractor
+                        oExtractor.InputFile = strPathToSaveTo
+                        oExtractor.Execute()
                         ' Extracted text is appended only when the extractor reports no errors,
                         ' and with no separator.
-                        If frk.ErrorCount = 0 Then
-                            strText += frk.OutputString
+                        If oExtractor.ErrorCount = 0 Then
+                            strText += oExtractor.OutputString
                         End If
                     Catch ex As Exception
                     End Try
@@ -563,16 +563,15 @@ Public Class LordaliaWord
         End If
 
         Dim nRet As Integer, nWnd As Integer, nAfter As Integer
-        ' hWnd and hPid start as zero, so the first FindWindowEx calls search the top-level
-        ' windows from the beginning.
-        Dim hPid, hWnd As IntPtr
+        Dim hPid As IntPtr
 
-        Dim oDTDOCProcess As System.Diagnostics.Process
-        oDTDOCProcess = System.Diagnostics.Process.GetCurrentProcess
+        Dim oThisProcess As System.Diagnostics.Process
+        oThisProcess = System.Diagnostics.Process.GetCurrentProcess
         Try
             ' Either of two titles is accepted, each ending with the company name from the sling.
-            nWnd = FindWindowEx(hWnd, hPid, Nothing, "LordaLia Office Control - " & msCoName)
-            If nWnd = 0 Then nWnd = FindWindowEx(hWnd, hPid, Nothing, "CalveTra Docs - " & msCoName)
+            ' The first calls search the top-level windows from the beginning.
+            nWnd = FindWindowEx(IntPtr.Zero, IntPtr.Zero, Nothing, "LordaLia Office Control - " & msCoName)
+            If nWnd = 0 Then nWnd = FindWindowEx(IntPtr.Zero, IntPtr.Zero, Nothing, "CalveTra Docs - " & msCoName)
         Catch ex As Exception
             Return 0
         End Try
@@ -593,7 +592,7 @@ Public Class LordaliaWord
                 Catch ex As Exception
                 End Try
                 If Not oP Is Nothing Then
-                    If oP.SessionId = oDTDOCProcess.SessionId Then
+                    If oP.SessionId = oThisProcess.SessionId Then
                         Exit Do
                     End If
                 End If
@@ -601,8 +600,8 @@ Public Class LordaliaWord
             Try
                 ' Searching after nWnd, for either title, moves on to the next top-level window.
                 nAfter = nWnd
-                nWnd = FindWindowEx(hWnd, nAfter, Nothing, "LordaLia Office Control - " & msCoName)
-                If nWnd = 0 Then nWnd = FindWindowEx(hWnd, nAfter, Nothing, "CalveTra Docs - " & msCoName)
+                nWnd = FindWindowEx(IntPtr.Zero, nAfter, Nothing, "LordaLia Office Control - " & msCoName)
+                If nWnd = 0 Then nWnd = FindWindowEx(IntPtr.Zero, nAfter, Nothing, "CalveTra Docs - " & msCoName)
             Catch ex As Exception
                 nWnd = 0
             End Try

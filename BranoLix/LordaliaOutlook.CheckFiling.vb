@@ -175,7 +175,7 @@ Partial Public Class LordaliaOutlook
         Next lCount
 
         If Not ok Then
-            Select Case MsgBox("Your selection contains items that have not been sent. Are you sure you want to save these to " & gsBranding & "?", MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.DefaultButton3, "Unsent Items")
+            Select Case MsgBox("Your selection contains items that have not been sent. Are you sure you want to save these to " & gsBranding & "?", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.DefaultButton3, "Unsent Items")
                 ' This answer rebuilds the list with sent items only. Cancel ends the run, and any
                 ' other answer keeps every item.
                 Case MsgBoxResult.No
@@ -210,11 +210,11 @@ Partial Public Class LordaliaOutlook
         For lCount = 1 To colMSG.Count
             moDTTrawl.SetStepValue(2, lCount)
             Dim lDocID As Int32
-            Dim sAttach As String
+            Dim sParsedSentTime As String
             Dim lDocWDID As Int32, sDocWDName As String
             Dim oMailItem As Outlook.MailItem
             oMailItem = colMSG(lCount)
-            sAttach = ""
+            sParsedSentTime = ""
             Dim oCustomProperty As Outlook.UserProperty
 
             oCustomProperty = Nothing
@@ -367,7 +367,7 @@ Partial Public Class LordaliaOutlook
             If oCustomProperty Is Nothing Then
 
                 Dim oAddressEntry As Outlook.AddressEntry
-                Dim sSMTPAddress As String = "", sSMTPName As String
+                Dim sSMTPAddress As String = "", sFoundAddress As String
                 oAddressEntry = Nothing
                 Try
                     ' The sender is read late-bound. Any failure leaves oAddressEntry Nothing, and
@@ -393,7 +393,7 @@ Partial Public Class LordaliaOutlook
                     End Try
                 End If
 
-                sAttach = ""
+                sParsedSentTime = ""
                 Dim bKnownUnresolvable As Boolean
                 Try
                     If Not (oAddressEntry Is Nothing) Then
@@ -446,36 +446,36 @@ Partial Public Class LordaliaOutlook
                             End Try
                         End If
                         If sSMTPAddress.IndexOf("@") < 0 Then
-                            sSMTPName = RemoveEmailBrackets(oMailItem.SenderEmailAddress)
-                            If String.IsNullOrEmpty(sSMTPName) Then sSMTPName = ""
-                            If sSMTPName <> "" Then
-                                If sSMTPName.IndexOf("@") >= 0 Then
+                            sFoundAddress = RemoveEmailBrackets(oMailItem.SenderEmailAddress)
+                            If String.IsNullOrEmpty(sFoundAddress) Then sFoundAddress = ""
+                            If sFoundAddress <> "" Then
+                                If sFoundAddress.IndexOf("@") >= 0 Then
                                     Try
                                         ' Adding a name that is already cached throws and is
                                         ' ignored, so the first address found for a name is kept.
-                                        colAddresses.Add(sSMTPName, oMailItem.SenderName())
+                                        colAddresses.Add(sFoundAddress, oMailItem.SenderName())
                                     Catch ex As Exception
 
                                     End Try
-                                    sSMTPAddress = sSMTPName
+                                    sSMTPAddress = sFoundAddress
                                 Else
-                                    sSMTPName = GetSMTPAddress(oMailItem.SenderName(), RemoveEmailBrackets(oMailItem.SenderEmailAddress))
-                                    If sSMTPName.IndexOf("@") >= 0 Then
+                                    sFoundAddress = GetSMTPAddress(oMailItem.SenderName(), RemoveEmailBrackets(oMailItem.SenderEmailAddress))
+                                    If sFoundAddress.IndexOf("@") >= 0 Then
                                         'ok we have an internal email in the From name
                                         Try
-                                            colAddresses.Add(sSMTPName, oMailItem.SenderName())
+                                            colAddresses.Add(sFoundAddress, oMailItem.SenderName())
                                         Catch ex As Exception
 
                                         End Try
-                                        sSMTPAddress = sSMTPName
+                                        sSMTPAddress = sFoundAddress
                                     End If
                                 End If
                             End If
                         End If
 
                         ' As a last resort, the message is saved to a temporary .msg file and
-                        ' parsed to read the sender address. The sent time is kept in sAttach for
-                        ' use when the key is built.
+                        ' parsed to read the sender address. The sent time is kept in
+                        ' sParsedSentTime for use when the key is built.
                         If sSMTPAddress.IndexOf("@") < 0 Then
                             Dim sFileName As String = Path.GetTempFileName()
                             oMailItem.SaveAs(sFileName, Outlook.OlSaveAsType.olMSG)
@@ -497,7 +497,7 @@ Partial Public Class LordaliaOutlook
                                     If sSMTPAddress.IndexOf("@") >= 0 Then
                                         colAddresses.Add(sSMTPAddress, oMailItem.SenderName())
                                     End If
-                                    sAttach = oMsg.ReceivedOrSentTime.ToString("yyyyMMddHHmmss")
+                                    sParsedSentTime = oMsg.ReceivedOrSentTime.ToString("yyyyMMddHHmmss")
                                 Catch ex As Exception
 
                                 End Try
@@ -532,21 +532,21 @@ Partial Public Class LordaliaOutlook
                         sDesc = oMailItem.Subject()
                     End If
                     If String.IsNullOrEmpty(sSMTPAddress) Then sSMTPAddress = ""
-                    Dim sTemp As String = ""
+                    Dim sMsgKey As String = ""
                     Try
                         ' SentOn is tried first. The time parsed from the .msg file earlier is
                         ' used only if SentOn fails.
-                        sTemp = Format(oMailItem.SentOn(), "yyyyMMddHHmmss")
+                        sMsgKey = Format(oMailItem.SentOn(), "yyyyMMddHHmmss")
                     Catch ex As Exception
-                        If sAttach <> "" Then
-                            sTemp = sAttach
+                        If sParsedSentTime <> "" Then
+                            sMsgKey = sParsedSentTime
                         End If
                     End Try
 
-                    ' sTemp is only empty here when SentOn failed and no parsed time was kept, so
+                    ' sMsgKey is only empty here when SentOn failed and no parsed time was kept, so
                     ' the message is saved and parsed now just to get its time.
-                    If sTemp = "" Then
-                        If sAttach = "" Then
+                    If sMsgKey = "" Then
+                        If sParsedSentTime = "" Then
                             Dim sFileName As String = Path.GetTempFileName()
                             oMailItem.SaveAs(sFileName, Outlook.OlSaveAsType.olMSG)
                             Dim oMsg As IOL.Message = Nothing
@@ -563,7 +563,7 @@ Partial Public Class LordaliaOutlook
                             End Try
                             If oMsg IsNot Nothing Then
                                 Try
-                                    sAttach = oMsg.ReceivedOrSentTime.ToString("yyyyMMddHHmmss")
+                                    sParsedSentTime = oMsg.ReceivedOrSentTime.ToString("yyyyMMddHHmmss")
                                 Catch ex As Exception
 
                                 End Try
@@ -571,24 +571,24 @@ Partial Public Class LordaliaOutlook
                             End If
                         End If
 
-                        If sAttach <> "" Then
-                            sTemp = sAttach
+                        If sParsedSentTime <> "" Then
+                            sMsgKey = sParsedSentTime
                         Else
                             ' Fourteen spaces keep the time field at a fixed width, so the address
                             ' always starts at character 15.
-                            sTemp = "              "
+                            sMsgKey = "              "
                         End If
                     End If
 
                     ' The key is the 14-character sent time followed by at most 50 characters of
                     ' address, so it is never longer than 64 characters.
                     If sSMTPAddress.Length() > 50 Then
-                        sTemp = sTemp & sSMTPAddress.Substring(0, 50)
+                        sMsgKey = sMsgKey & sSMTPAddress.Substring(0, 50)
                     Else
-                        sTemp = sTemp & sSMTPAddress
+                        sMsgKey = sMsgKey & sSMTPAddress
                     End If
 
-                    moDTTrawl.AddMsg(oMailItem.EntryID(), sDesc, sTemp)
+                    moDTTrawl.AddMsg(oMailItem.EntryID(), sDesc, sMsgKey)
                 End If
             End If
         Next lCount

@@ -43,10 +43,10 @@ Partial Public Class LordaliaOutlook
         Dim mnCount As Integer
         Dim oMail As iwantedue.OutlookStorage.Message
         Dim ouMailConverted As Outlook.MailItem
-        Dim ewsid As String
+        Dim sParsedSentTime As String
 
         Dim pa As Outlook.PropertyAccessor
-        Dim xxx As Outlook.ExchangeUser
+        Dim oExchangeUser As Outlook.ExchangeUser
         Dim NS As Outlook.NameSpace
         Dim strTempMsgFile As String
 
@@ -104,7 +104,7 @@ Partial Public Class LordaliaOutlook
             moDTTrawl.SetStep(2, 1, True, bTrawlInputTolerance)
             moDTTrawl.SetStepValue(2, 1)
 
-            ewsid = ""
+            sParsedSentTime = ""
 
             up = Nothing
 
@@ -269,31 +269,31 @@ Partial Public Class LordaliaOutlook
             ' Only items with no valid stored ID reach the lookup, starting with working out the
             ' sender's SMTP address.
             If up Is Nothing Then
-                Dim xxxsender As Outlook.AddressEntry
-                xxxsender = Nothing
+                Dim oSenderEntry As Outlook.AddressEntry
+                oSenderEntry = Nothing
 
-                Dim york As String
-                york = ""
+                Dim sSenderAddress As String
+                sSenderAddress = ""
 
                 Try
-                    ' Late-bound, so an item without a usable Sender just leaves xxxsender as
+                    ' Late-bound, so an item without a usable Sender just leaves oSenderEntry as
                     ' Nothing.
-                    xxxsender = CObj(ouMailConverted).Sender
+                    oSenderEntry = CObj(ouMailConverted).Sender
                 Catch ex As Exception
 
                 End Try
-                If xxxsender Is Nothing Then
+                If oSenderEntry Is Nothing Then
                     Try
 
                         ' PropertyAccessor is only used above version 11. The property read here
                         ' holds a binary entry ID, which the session resolves to an address entry.
                         If gnOutlookVersion > 11 Then
                             pa = ouMailConverted.PropertyAccessor
-                            Dim pat As String
+                            Dim sEntryID As String
 
-                            pat = pa.BinaryToString(pa.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x00410102"))
+                            sEntryID = pa.BinaryToString(pa.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x00410102"))
                             NS = moA.Session
-                            xxxsender = NS.GetAddressEntryFromID(pat)
+                            oSenderEntry = NS.GetAddressEntryFromID(sEntryID)
                         End If
                     Catch ex As Exception
 
@@ -301,34 +301,34 @@ Partial Public Class LordaliaOutlook
 
                 End If
 
-                ewsid = ""
+                sParsedSentTime = ""
                 Try
-                    If Not xxxsender Is Nothing Then
+                    If Not oSenderEntry Is Nothing Then
                         Try
                             ' For Exchange entries Address is an Exchange DN with no "@". Newer
                             ' versions therefore ask the Exchange user for its primary SMTP
                             ' address.
                             If gnOutlookVersion <= 12 Then
-                                york = RemoveEmailBrackets(xxxsender.Address)
+                                sSenderAddress = RemoveEmailBrackets(oSenderEntry.Address)
                             Else
 
-                                Dim xxxAddressType As Outlook.OlAddressEntryUserType
-                                xxxAddressType = xxxsender.AddressEntryUserType
+                                Dim oEntryType As Outlook.OlAddressEntryUserType
+                                oEntryType = oSenderEntry.AddressEntryUserType
 
-                                If xxxAddressType = Outlook.OlAddressEntryUserType.olExchangeUserAddressEntry Or _
-                                  xxxAddressType = Outlook.OlAddressEntryUserType.olExchangeRemoteUserAddressEntry Then
+                                If oEntryType = Outlook.OlAddressEntryUserType.olExchangeUserAddressEntry Or _
+                                  oEntryType = Outlook.OlAddressEntryUserType.olExchangeRemoteUserAddressEntry Then
 
-                                    xxx = Nothing
+                                    oExchangeUser = Nothing
 
-                                    xxx = xxxsender.GetExchangeUser
+                                    oExchangeUser = oSenderEntry.GetExchangeUser
 
-                                    If Not xxx Is Nothing Then
+                                    If Not oExchangeUser Is Nothing Then
 
-                                        york = xxx.PrimarySmtpAddress
+                                        sSenderAddress = oExchangeUser.PrimarySmtpAddress
                                     End If
-                                    xxx = Nothing
+                                    oExchangeUser = Nothing
                                 Else
-                                    york = RemoveEmailBrackets(xxxsender.Address)
+                                    sSenderAddress = RemoveEmailBrackets(oSenderEntry.Address)
                                 End If
                             End If
                         Catch ex As Exception
@@ -336,73 +336,73 @@ Partial Public Class LordaliaOutlook
                         End Try
                     End If
 
-                    If String.IsNullOrEmpty(york) Then
-                        york = ""
+                    If String.IsNullOrEmpty(sSenderAddress) Then
+                        sSenderAddress = ""
                     End If
 
-                    Dim yob As Boolean
-                    yob = False
+                    Dim bKnownUnresolvable As Boolean
+                    bKnownUnresolvable = False
                     ' Throughout, an address counts as resolved only when it contains "@".
-                    If york.IndexOf("@") < 0 Then
+                    If sSenderAddress.IndexOf("@") < 0 Then
 
                         Try
                             ' Senders that failed to resolve before are cached by display name. A
-                            ' hit sets yob and skips every further step, including the temporary
-                            ' .msg parse.
-                            york = colUnresolvableAddresses.Item(ouMailConverted.SenderName)
-                            yob = True
+                            ' hit sets bKnownUnresolvable and skips every further step, including the
+                            ' temporary .msg parse.
+                            sSenderAddress = colUnresolvableAddresses.Item(ouMailConverted.SenderName)
+                            bKnownUnresolvable = True
                         Catch ex As Exception
 
                         End Try
 
                     End If
-                    If Not yob Then
-                        If york.IndexOf("@") < 0 Then
+                    If Not bKnownUnresolvable Then
+                        If sSenderAddress.IndexOf("@") < 0 Then
                             Try
                                 ' Cache of resolved addresses keyed by display name. On a miss the
                                 ' display name is used, which has no "@" and so falls through to
                                 ' the next steps.
-                                york = colAddresses.Item(ouMailConverted.SenderName)
+                                sSenderAddress = colAddresses.Item(ouMailConverted.SenderName)
                             Catch ex As Exception
-                                york = ouMailConverted.SenderName
+                                sSenderAddress = ouMailConverted.SenderName
                             End Try
                         End If
 
-                        If york.IndexOf("@") < 0 Then
-                            Dim yark As String
-                            yark = RemoveEmailBrackets(ouMailConverted.SenderEmailAddress)
-                            If String.IsNullOrEmpty(yark) Then
-                                yark = ""
+                        If sSenderAddress.IndexOf("@") < 0 Then
+                            Dim sFoundAddress As String
+                            sFoundAddress = RemoveEmailBrackets(ouMailConverted.SenderEmailAddress)
+                            If String.IsNullOrEmpty(sFoundAddress) Then
+                                sFoundAddress = ""
                             End If
-                            If yark <> "" Then
-                                If yark.IndexOf("@") >= 0 Then
+                            If sFoundAddress <> "" Then
+                                If sFoundAddress.IndexOf("@") >= 0 Then
                                     Try
                                         ' Add throws on a duplicate key; the entry already cached
                                         ' is kept.
-                                        colAddresses.Add(yark, ouMailConverted.SenderName)
+                                        colAddresses.Add(sFoundAddress, ouMailConverted.SenderName)
                                     Catch ex As Exception
 
                                     End Try
 
-                                    york = yark
+                                    sSenderAddress = sFoundAddress
 
                                     'work has been done on sender
                                 Else
-                                    yark = GetSMTPAddress(ouMailConverted.SenderName, RemoveEmailBrackets(ouMailConverted.SenderEmailAddress))
+                                    sFoundAddress = GetSMTPAddress(ouMailConverted.SenderName, RemoveEmailBrackets(ouMailConverted.SenderEmailAddress))
 
-                                    If yark.IndexOf("@") >= 0 Then
+                                    If sFoundAddress.IndexOf("@") >= 0 Then
                                         Try
-                                            colAddresses.Add(yark, ouMailConverted.SenderName)
+                                            colAddresses.Add(sFoundAddress, ouMailConverted.SenderName)
                                         Catch ex As Exception
 
                                         End Try
-                                        york = yark
+                                        sSenderAddress = sFoundAddress
                                     End If
 
                                 End If
                             End If
                         End If
-                        If york.IndexOf("@") < 0 Then
+                        If sSenderAddress.IndexOf("@") < 0 Then
 
                             ' Last resort: save the item as a .msg file and read the sender from
                             ' the parsed file. The file is opened by path and deleted afterwards,
@@ -424,15 +424,15 @@ Partial Public Class LordaliaOutlook
                             End Try
                             If Not oMail Is Nothing Then
                                 Try
-                                    york = GetSMTPAddress(ouMailConverted.SenderName, RemoveEmailBrackets(oMail.FromAddressNOLDAP))
-                                    If york.IndexOf("@") >= 0 Then
+                                    sSenderAddress = GetSMTPAddress(ouMailConverted.SenderName, RemoveEmailBrackets(oMail.FromAddressNOLDAP))
+                                    If sSenderAddress.IndexOf("@") >= 0 Then
 
-                                        colAddresses.Add(york, ouMailConverted.SenderName)
+                                        colAddresses.Add(sSenderAddress, ouMailConverted.SenderName)
                                     End If
 
                                     ' The sent time is taken here too, so the message key below
                                     ' can use it without saving the file a second time.
-                                    ewsid = oMail.ReceivedOrSentTime.ToString("yyyyMMddHHmmss")
+                                    sParsedSentTime = oMail.ReceivedOrSentTime.ToString("yyyyMMddHHmmss")
 
                                 Catch ex As Exception
 
@@ -445,11 +445,11 @@ Partial Public Class LordaliaOutlook
                     ' Nothing resolved: the display name becomes the sender. It goes into both
                     ' caches, so the next message from this name stops at the unresolvable-cache
                     ' check.
-                    If york.IndexOf("@") < 0 Then
-                        york = ouMailConverted.SenderName
+                    If sSenderAddress.IndexOf("@") < 0 Then
+                        sSenderAddress = ouMailConverted.SenderName
                         Try
-                            colAddresses.Add(york, york)
-                            colUnresolvableAddresses.Add(york, york)
+                            colAddresses.Add(sSenderAddress, sSenderAddress)
+                            colUnresolvableAddresses.Add(sSenderAddress, sSenderAddress)
                         Catch ex As Exception
 
                         End Try
@@ -468,8 +468,8 @@ Partial Public Class LordaliaOutlook
                 End If
 
 
-                If String.IsNullOrEmpty(york) Then
-                    york = ""
+                If String.IsNullOrEmpty(sSenderAddress) Then
+                    sSenderAddress = ""
                 End If
 
                 Dim sMsgKey As String
@@ -480,8 +480,8 @@ Partial Public Class LordaliaOutlook
                     ' used when there is one.
                     sMsgKey = Format(ouMailConverted.SentOn, "yyyyMMddHHmmss")
                 Catch ex As Exception
-                    If ewsid <> "" Then
-                        sMsgKey = ewsid
+                    If sParsedSentTime <> "" Then
+                        sMsgKey = sParsedSentTime
                     End If
                 End Try
 
@@ -489,7 +489,7 @@ Partial Public Class LordaliaOutlook
 
                     ' Parses the .msg file only when no time was captured earlier during sender
                     ' resolution.
-                    If ewsid = "" Then
+                    If sParsedSentTime = "" Then
                         strTempMsgFile = System.IO.Path.GetTempFileName
 
                         ouMailConverted.SaveAs(strTempMsgFile, Microsoft.Office.Interop.Outlook.OlSaveAsType.olMSG)
@@ -507,7 +507,7 @@ Partial Public Class LordaliaOutlook
                         End Try
                         If Not oMail Is Nothing Then
                             Try
-                                ewsid = oMail.ReceivedOrSentTime.ToString("yyyyMMddHHmmss")
+                                sParsedSentTime = oMail.ReceivedOrSentTime.ToString("yyyyMMddHHmmss")
 
                             Catch ex As Exception
 
@@ -515,8 +515,8 @@ Partial Public Class LordaliaOutlook
                         End If
                     End If
 
-                    If ewsid <> "" Then
-                        sMsgKey = ewsid
+                    If sParsedSentTime <> "" Then
+                        sMsgKey = sParsedSentTime
                     Else
                         ' Spaces stand in for the timestamp, so the sender text still follows a
                         ' fixed-width prefix.
@@ -526,10 +526,10 @@ Partial Public Class LordaliaOutlook
 
                 ' The key is the timestamp followed by at most 50 characters of sender. A
                 ' 14-character timestamp and a 70-character address give a 64-character key.
-                If york.Length > 50 Then
-                    sMsgKey &= york.Substring(0, 50)
+                If sSenderAddress.Length > 50 Then
+                    sMsgKey &= sSenderAddress.Substring(0, 50)
                 Else
-                    sMsgKey &= york
+                    sMsgKey &= sSenderAddress
                 End If
 
                 moDTTrawl.AddMsg("x", sSubject, sMsgKey)

@@ -19,7 +19,7 @@ Partial Public Class LordaliaOutlook
 
         Dim bCancelled, bDelDefault, bLogSaveToExist, bDoNotAsk, bAsk, bDoIt, bFocus, bWasVis As Boolean
         Dim colItemsAtt As Collection
-        Dim nValue, l, nAtt, bnFID, nFDOCID As Integer
+        Dim nValue, l, nAtt, nDocID, nFDOCID As Integer
         Dim oReg As Microsoft.Win32.RegistryKey
 
         ' Created once and kept for later calls. If creation fails, the run returns before any
@@ -144,7 +144,7 @@ Partial Public Class LordaliaOutlook
             Dim sEnID As String = ""
             Dim sTOrecipients As String = ""
             Dim sSubject As String = ""
-            Dim sBCCrecipients As String = ""
+            Dim sFromAddress As String = ""
             Dim sTORecipientsOrig As String = ""
             Dim sBod As String = ""
             Dim sFrom As String
@@ -351,9 +351,9 @@ Partial Public Class LordaliaOutlook
                     If String.IsNullOrEmpty(sSubject) Then sSubject = "No Subject"
                 Catch ex1 As Exception
                 End Try
-                ' From here on sBCCrecipients holds the sender worked out above. It feeds
-                ' SetFieldInfo and the file name.
-                sBCCrecipients = sSender
+                ' sFromAddress keeps the sender worked out above. It feeds SetFieldInfo and the
+                ' key.
+                sFromAddress = sSender
 
                 Try
                     With CType(oMsg, Outlook.MailItem)
@@ -411,7 +411,7 @@ Partial Public Class LordaliaOutlook
                 End Try
 
                 Try
-                    sHTML = SetFieldInfo(oMsgMSG, sBCCrecipients, sHTML, sTORecipientsOrig)
+                    sHTML = SetFieldInfo(oMsgMSG, sFromAddress, sHTML, sTORecipientsOrig)
                 Catch ex1 As Exception
                 End Try
 
@@ -427,19 +427,19 @@ Partial Public Class LordaliaOutlook
                 Catch ex1 As Exception
                 End Try
 
-                Dim fname As String
-                ' File name = 14-digit time + the first 50 characters of the sender, at most 64
+                Dim sMsgKey As String
+                ' Key = 14-digit time + the first 50 characters of the sender, at most 64
                 ' characters. SentOn is used first, else the parsed ReceivedOrSentTime.
                 If sSentOnHelp <> "" Then
-                    fname = sSentOnHelp
+                    sMsgKey = sSentOnHelp
                 Else
-                    fname = CDate(oMsgMSG.ReceivedOrSentTime()).ToString("yyyyMMddHHmmss")
+                    sMsgKey = CDate(oMsgMSG.ReceivedOrSentTime()).ToString("yyyyMMddHHmmss")
                 End If
-                If String.IsNullOrEmpty(sBCCrecipients) Then sBCCrecipients = ""
-                If sBCCrecipients.Length > 50 Then
-                    fname = fname & sBCCrecipients.Substring(0, 50)
+                If String.IsNullOrEmpty(sFromAddress) Then sFromAddress = ""
+                If sFromAddress.Length > 50 Then
+                    sMsgKey = sMsgKey & sFromAddress.Substring(0, 50)
                 Else
-                    fname = fname & sBCCrecipients
+                    sMsgKey = sMsgKey & sFromAddress
                 End If
 
                 Dim sSub As String = ""
@@ -452,7 +452,7 @@ Partial Public Class LordaliaOutlook
                 End Try
                 If String.IsNullOrEmpty(sSub) Then sSub = "No Subject"
 
-                If moDTSling.AddMsgFile(sMsgPath, sHTMPath, sBCCrecipients, sTORecipients, fname, sSub, sBod) Then
+                If moDTSling.AddMsgFile(sMsgPath, sHTMPath, sFromAddress, sTORecipients, sMsgKey, sSub, sBod) Then
 
                     For nAtt = 1 To oMsg.Attachments.Count
 
@@ -512,7 +512,7 @@ Partial Public Class LordaliaOutlook
             End Try
 
             bAsk = False
-            Dim nFDOCIDHelp As Integer = 0
+            Dim nLastDocID As Integer = 0
             For l = 1 To colItems.Count
                 Dim oMsg As Outlook.MailItem = Nothing
                 bDoIt = False
@@ -524,23 +524,23 @@ Partial Public Class LordaliaOutlook
                 If oMsg IsNot Nothing Then
 
                     'get file ID
-                    bnFID = 0
+                    nDocID = 0
                     Try
                         ' GetFDOCID is indexed by the same 1-based position as colItems. A zero ID
                         ' sets bAsk and bDoIt, which leaves the item untagged and out of
                         ' colItemsAtt.
-                        bnFID = CInt(Val(moDTSling.GetFDOCID(l)))
-                        If bnFID = 0 Then
+                        nDocID = CInt(Val(moDTSling.GetFDOCID(l)))
+                        If nDocID = 0 Then
                             bAsk = True
                             bDoIt = True
                             Exit Try
                         Else
-                            nFDOCIDHelp = bnFID
+                            nLastDocID = nDocID
                         End If
                     Catch ex As Exception
                     End Try
                     Dim userPropLordaLiaDocID As Outlook.UserProperty = Nothing
-                    If bnFID <> 0 Then
+                    If nDocID <> 0 Then
 
                         Try
                             userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaDocID")
@@ -562,11 +562,11 @@ Partial Public Class LordaliaOutlook
                         End If
                         If userPropLordaLiaDocID IsNot Nothing Then
                             Try
-                                If bnFID = 0 Then
+                                If nDocID = 0 Then
                                     userPropLordaLiaDocID.Delete()
                                     userPropLordaLiaDocID = Nothing
                                 Else
-                                    userPropLordaLiaDocID.Value = bnFID.ToString
+                                    userPropLordaLiaDocID.Value = nDocID.ToString
                                     If userPropLordaLiaDocID.Value = "0" Then
                                         userPropLordaLiaDocID.Delete()
                                         userPropLordaLiaDocID = Nothing
@@ -683,7 +683,7 @@ Partial Public Class LordaliaOutlook
                             End If
                             If userPropLordaLiaDocID IsNot Nothing Then
                                 Try
-                                    userPropLordaLiaDocID.Value = bnFID.ToString
+                                    userPropLordaLiaDocID.Value = nDocID.ToString
                                     If gnOutlookVersion < 12 Then oMsg.Subject() = oMsg.Subject() & "..."
                                     oMsg.Save()
                                 Catch ex2 As Exception
@@ -774,20 +774,20 @@ Partial Public Class LordaliaOutlook
 
             'Give the focus to LordaLia - or at least try and do so - the doc just added
             'vn.DT.05d
-            If nFDOCIDHelp > 0 Then
-                ' nFDOCIDHelp is the last nonzero ID. The two message numbers differ only by the
+            If nLastDocID > 0 Then
+                ' The two message numbers differ only by the
                 ' focus setting, and the document ID goes as the parameter.
-                Dim nA As Integer = GetLordaLiaWindow()
-                If nA <> 0 Then
-                    moDTSling.SetDTWindow(CInt(nA))
-                    ' Re-read from moDTSling, so it can differ from the registry value passed at
-                    ' 437.
+                Dim nHWND As Integer = GetLordaLiaWindow()
+                If nHWND <> 0 Then
+                    moDTSling.SetDTWindow(nHWND)
+                    ' Re-read from moDTSling, so it can differ from the registry value passed to
+                    ' SetFocusOnLordalia.
                     bFocus = moDTSling.GetFocusOnLordalia()
-                    If nA <> 0 Then
+                    If nHWND <> 0 Then
                         If bFocus Then
                             Try
                                 'do it 
-                                TryToPostMessage(CType(nA, Integer), 4096 + 1, CType(nFDOCIDHelp, Integer))
+                                TryToPostMessage(nHWND, 4096 + 1, nLastDocID)
                             Catch ex2 As Exception
                             End Try
 
@@ -795,7 +795,7 @@ Partial Public Class LordaliaOutlook
                             'make it stick
                             Try
                                 'do it 
-                                TryToPostMessage(CType(nA, Integer), 4096 + 2, CType(nFDOCIDHelp, Integer))
+                                TryToPostMessage(nHWND, 4096 + 2, nLastDocID)
                             Catch ex2 As Exception
                             End Try
                         End If

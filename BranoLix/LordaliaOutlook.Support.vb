@@ -258,12 +258,6 @@ Partial Public Class LordaliaOutlook
 
   Private Sub ProcessAttachments2(ByVal oItem As Outlook.MailItem, ByVal strSaveTo As String)
     Dim i As Long = 0
-    Dim nAttachments As Integer = 0
-    Try
-      nAttachments = oItem.Attachments.Count
-    Catch ex As Exception
-    End Try
-
     Dim oAtt As Outlook.Attachment
     For i = 1 To oItem.Attachments.Count
       oAtt = oItem.Attachments.Item(i)
@@ -295,7 +289,7 @@ Partial Public Class LordaliaOutlook
       ' other files go through the text extractor. A .txt file is written beside the saved file
       ' only when text was found.
       If strSaveAs.Substring(strSaveAs.LastIndexOf(".") + 1).ToLower <> "msg" Then
-        Dim oExtractor As New KHDTSearch.TextExtractor
+        Dim oExtractor As KHDTSearch.TextExtractor
         Try
           oExtractor = New KHDTSearch.TextExtractor
           oExtractor.InputFile = strSaveAs
@@ -381,21 +375,18 @@ Partial Public Class LordaliaOutlook
     Dim strTempFile As String = ""
     Dim strTempBase As String = ""
     If sBodyRTF <> "" Then
-      Dim msgFinal As StringBuilder = New StringBuilder(sBodyRTF)
       ' The converter reads from a file, so the RTF is written to a temp .rtf and deleted after
       ' conversion, with the empty file GetTempFileName made for its name; a failed delete is
       ' ignored.
       strTempBase = Path.GetTempFileName
       strTempFile = strTempBase & ".rtf"
       Dim fsFinal As System.IO.StreamWriter = New StreamWriter(strTempFile)
-      fsFinal.Write(msgFinal.ToString)
+      fsFinal.Write(sBodyRTF)
       fsFinal.Dispose()
-
-      msgFinal = Nothing
 
       oRTF.InputFile = strTempFile
     End If
-    oRTF.OutputFormat = 226
+    oRTF.OutputFormat = dtSearch.Engine.OutputFormats.itHTML
     oRTF.OutputToString = True
     oRTF.Execute()
     sMSGHTMLBody = oRTF.OutputString

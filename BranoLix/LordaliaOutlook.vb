@@ -294,10 +294,9 @@ Partial Public Class LordaliaOutlook
     ''' </summary>
     Public Function GetLordaLiaWindow() As Integer
         Dim iPid As IntPtr
-        Dim lShellPid As Integer
+        Dim lThreadId As Integer
 
         Dim iWin1 As Integer
-        Dim iWin2 As IntPtr
         Dim iWinAfter As Integer
 
         Dim oProc As Process
@@ -331,12 +330,11 @@ Partial Public Class LordaliaOutlook
 
             oCurProc = Process.GetCurrentProcess
 
-            ' iWin2 is never assigned, so it stays zero. That means the search covers top-level
-            ' windows, starting from the first. The second title is tried only when no window has
-            ' the first.
-            iWin1 = FindWindowEx(iWin2, iWin2, vbNullString, "LordaLia Office Control - " & msCoName)
+            ' The search covers top-level windows, starting from the first. The second title is
+            ' tried only when no window has the first.
+            iWin1 = FindWindowEx(IntPtr.Zero, IntPtr.Zero, vbNullString, "LordaLia Office Control - " & msCoName)
             If iWin1 = 0 Then
-                iWin1 = FindWindowEx(iWin2, iWin2, vbNullString, "CalveTra Docs - " & msCoName)
+                iWin1 = FindWindowEx(IntPtr.Zero, IntPtr.Zero, vbNullString, "CalveTra Docs - " & msCoName)
             End If
 
 
@@ -345,14 +343,14 @@ Partial Public Class LordaliaOutlook
         End Try
 
         While iWin1 <> 0
-            lShellPid = 0
+            lThreadId = 0
             Try
-                lShellPid = GetWindowThreadProcessId(iWin1, iPid)
+                lThreadId = GetWindowThreadProcessId(iWin1, iPid)
             Catch ex As Exception
 
             End Try
 
-            If Not lShellPid = 0 Then
+            If Not lThreadId = 0 Then
 
                 oProc = Nothing
                 Try
@@ -376,9 +374,9 @@ Partial Public Class LordaliaOutlook
             Try
                 ' Both titles are searched after the window just skipped.
                 iWinAfter = iWin1
-                iWin1 = FindWindowEx(iWin2, iWinAfter, vbNullString, "LordaLia Office Control - " & msCoName)
+                iWin1 = FindWindowEx(IntPtr.Zero, iWinAfter, vbNullString, "LordaLia Office Control - " & msCoName)
                 If iWin1 = 0 Then
-                    iWin1 = FindWindowEx(iWin2, iWinAfter, vbNullString, "CalveTra Docs - " & msCoName)
+                    iWin1 = FindWindowEx(IntPtr.Zero, iWinAfter, vbNullString, "CalveTra Docs - " & msCoName)
                 End If
 
             Catch ex As Exception
@@ -568,7 +566,7 @@ Partial Public Class LordaliaOutlook
         Dim oEXP As Outlook.Explorer = Nothing
         Dim oMI As Outlook.MailItem
         Dim olSelected As Outlook.Selection = Nothing
-        Dim sManyItems As String
+        Dim sFolderPath As String
         Dim oFrm As fSaveNew
 
         ' check the necessary things are there
@@ -601,13 +599,13 @@ Partial Public Class LordaliaOutlook
             Exit Sub
         End If
 
-        ' sManyItems holds the current folder path here. Any path containing "sent", in any case,
-        ' sets the flag; for example "\\Mailbox\Sent Items".
-        sManyItems = ""
+        ' Any folder path containing "sent", in any case, sets the flag; for example
+        ' "\\Mailbox\Sent Items".
+        sFolderPath = ""
         bSentFolder = False
         Try
-            sManyItems = oEXP.CurrentFolder.FolderPath
-            If sManyItems.IndexOf("sent", StringComparison.CurrentCultureIgnoreCase) >= 0 Then
+            sFolderPath = oEXP.CurrentFolder.FolderPath
+            If sFolderPath.IndexOf("sent", StringComparison.CurrentCultureIgnoreCase) >= 0 Then
                 bSentFolder = True
             End If
         Catch ex As Exception
@@ -640,10 +638,9 @@ Partial Public Class LordaliaOutlook
 
         If Not bAllItemsSent Then
 
-            ' The button flags add up to 1 + 2 = 3, which is the Yes/No/Cancel set.
             ' vbDefaultButton3 makes Cancel the default. Yes keeps every selected mail item, No
             ' keeps only sent ones, and Cancel files nothing.
-            Select Case MsgBox("Your selection contains items that have not been sent. Are you sure you want to save these to " & gsBranding & "?", vbOKCancel + vbAbortRetryIgnore + vbDefaultButton3, "Unsent Items")
+            Select Case MsgBox("Your selection contains items that have not been sent. Are you sure you want to save these to " & gsBranding & "?", vbYesNoCancel + vbDefaultButton3, "Unsent Items")
                 Case vbCancel
                     Exit Sub
 

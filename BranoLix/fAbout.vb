@@ -100,9 +100,9 @@ Friend Class fAbout
             ' A failure here is only reported. The registry values above are already written and
             ' the form still closes.
             Try
-                Dim wldts As New WL.DTSling
-                wldts.SetCheckSender(Me.chkExistingEmails.Checked)
-                wldts = Nothing
+                Dim oDTSling As New WL.DTSling
+                oDTSling.SetCheckSender(Me.chkExistingEmails.Checked)
+                oDTSling = Nothing
             Catch ex As Exception
                 MsgBox(ex.ToString & " - " & ex.Message)
             End Try
@@ -144,14 +144,14 @@ Friend Class fAbout
         Try
             ' This value is kept if the WL.DTSling call below throws.
             Me.msBranding = "LordaLia"
-            Dim wldts As New WL.DTSling
-            Me.Text = "About " & wldts.Branding
-            If wldts.Branding = "CalveTra" Then
+            Dim oDTSling As New WL.DTSling
+            Me.Text = "About " & oDTSling.Branding
+            If oDTSling.Branding = "CalveTra" Then
                 Me.PictureBox1.Visible = False
                 Me.PictureBox2.Visible = True
             End If
-            Me.msBranding = wldts.Branding
-            wldts = Nothing
+            Me.msBranding = oDTSling.Branding
+            oDTSling = Nothing
         Catch ex As Exception
             MsgBox(ex.ToString & " - " & ex.Message)
         End Try
