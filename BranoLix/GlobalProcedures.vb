@@ -215,7 +215,7 @@ LaunchLordaLia_quit:
 
         End Try
         If oReg1 Is Nothing Then
-            Return GetLordaliaLocation2()
+            Return GetLordaliaFixedLocation()
         End If
 
         Dim oReg2 As RegistryKey
@@ -227,7 +227,7 @@ LaunchLordaLia_quit:
 
         End Try
         If oReg2 Is Nothing Then
-            Return GetLordaliaLocation2()
+            Return GetLordaliaFixedLocation()
         End If
         Try
             oReg2 = oReg2.OpenSubKey("Windows", RegistryKeyPermissionCheck.ReadSubTree)
@@ -235,7 +235,7 @@ LaunchLordaLia_quit:
             oReg2 = Nothing
         End Try
         If oReg2 Is Nothing Then
-            Return GetLordaliaLocation2()
+            Return GetLordaliaFixedLocation()
         End If
         Try
             oReg2 = oReg2.OpenSubKey("CurrentVersion", RegistryKeyPermissionCheck.ReadSubTree)
@@ -243,7 +243,7 @@ LaunchLordaLia_quit:
             oReg2 = Nothing
         End Try
         If oReg2 Is Nothing Then
-            Return GetLordaliaLocation2()
+            Return GetLordaliaFixedLocation()
         End If
         Try
             oReg2 = oReg2.OpenSubKey("App Paths", RegistryKeyPermissionCheck.ReadSubTree)
@@ -251,7 +251,7 @@ LaunchLordaLia_quit:
             oReg2 = Nothing
         End Try
         If oReg2 Is Nothing Then
-            Return GetLordaliaLocation2()
+            Return GetLordaliaFixedLocation()
         End If
         Try
             oReg2 = oReg2.OpenSubKey("LordaLia.exe", RegistryKeyPermissionCheck.ReadSubTree)
@@ -259,7 +259,7 @@ LaunchLordaLia_quit:
             oReg2 = Nothing
         End Try
         If oReg2 Is Nothing Then
-            Return GetLordaliaLocation2()
+            Return GetLordaliaFixedLocation()
         End If
 
         Dim sLordalia As String
@@ -269,7 +269,7 @@ LaunchLordaLia_quit:
             ' that equal to "".
             sLordalia = CStr(oReg2.GetValue(""))
         Catch ex As Exception
-            Return GetLordaliaLocation2()
+            Return GetLordaliaFixedLocation()
         End Try
 
         Return sLordalia
@@ -280,7 +280,7 @@ LaunchLordaLia_quit:
     ''' <summary>
     ''' Checks these paths in order and returns the first one found, or "" when none exists.
     ''' </summary>
-    Private Function GetLordaliaLocation2() As String
+    Private Function GetLordaliaFixedLocation() As String
         Dim sFile As String
 
         'this procedure checks possible locations for running Lordalia

@@ -19,7 +19,7 @@ Partial Public Class LordaliaOutlook
 
         Dim bCancelled, bDelDefault, bLogSaveToExist, bDoNotAsk, bAsk, bDoIt, bFocus, bWasVis As Boolean
         Dim colItemsAtt As Collection
-        Dim nValue, l, nAtt, nDocID, nFDOCID As Integer
+        Dim nValue, l, nAtt, nDocID, nFileID As Integer
         Dim oReg As Microsoft.Win32.RegistryKey
 
         ' Created once and kept for later calls. If creation fails, the run returns before any
@@ -125,9 +125,9 @@ Partial Public Class LordaliaOutlook
         ' that are not MailItem throw in CType and are skipped here.
         For l = 1 To colItems.Count
             Try
-                Dim oItemHelp As Outlook.MailItem = CType(colItems.Item(l), Outlook.MailItem)
-                If oItemHelp IsNot Nothing Then
-                    If oItemHelp.DownloadState <> Outlook.OlDownloadState.olFullItem Then
+                Dim oMailItem As Outlook.MailItem = CType(colItems.Item(l), Outlook.MailItem)
+                If oMailItem IsNot Nothing Then
+                    If oMailItem.DownloadState <> Outlook.OlDownloadState.olFullItem Then
                         MsgBox("Please make sure that the item(s) you are trying to add to " + gsBranding + " have been fully downloaded from your Server. If this doesn't happen automatically, you can force a download by opening and viewing the message.")
                         Exit Sub
                     End If
@@ -151,11 +151,10 @@ Partial Public Class LordaliaOutlook
 
             Dim sMsgPath As String
             Dim sHTMPath As String
-            Dim sMetaPath As String
 
             Dim sHTML As String
 
-            Dim sSentOnHelp As String
+            Dim sSentOnTime As String
 
             Try
                 ' Each item gets its own numbered subfolder, sPath\1, sPath\2 and so on, holding
@@ -168,20 +167,19 @@ Partial Public Class LordaliaOutlook
             If oMsg IsNot Nothing Then
 
                 'sent on when it was forwarded
-                sSentOnHelp = ""
+                sSentOnTime = ""
                 Try
                     sEnID = oMsg.EntryID
                 Catch ex1 As Exception
                 End Try
                 Try
-                    sSentOnHelp = CDate(oMsg.SentOn).ToString("yyyyMMddHHmmss")
+                    sSentOnTime = CDate(oMsg.SentOn).ToString("yyyyMMddHHmmss")
                 Catch ex1 As Exception
-                    sSentOnHelp = ""
+                    sSentOnTime = ""
                 End Try
 
-                ProcessAttachments2(oMsg, sPath + "\" + l.ToString() + "\")
+                ProcessItemAttachments(oMsg, sPath + "\" + l.ToString() + "\")
 
-                sMetaPath = ""
                 ' Files are named by EntryID. If EntryID could not be read, the name is just
                 ' ".msg".
                 sMsgPath = sPath & "\" & l.ToString & "\" & sEnID & ".msg" 'get the temp path to save the file too
@@ -204,16 +202,16 @@ Partial Public Class LordaliaOutlook
                     sFrom = oMsgMSG.FromAddressNOLDAP
                     lisRecips = oMsgMSG.Recipients
                 Catch ex1 As Exception
-                    Dim sTFile As String = System.IO.Path.GetTempFileName()
+                    Dim sTempCopy As String = System.IO.Path.GetTempFileName()
                     Try
-                        System.IO.File.Copy(sMsgPath, sTFile, True)
-                        Using oStream As Stream = System.IO.File.OpenRead(sTFile)
+                        System.IO.File.Copy(sMsgPath, sTempCopy, True)
+                        Using oStream As Stream = System.IO.File.OpenRead(sTempCopy)
                             oMsgMSG = New iwantedue.OutlookStorage.Message(oStream)
                         End Using
                         sFrom = oMsgMSG.FromAddressNOLDAP
                         lisRecips = oMsgMSG.Recipients
                     Finally
-                        System.IO.File.Delete(sTFile)
+                        System.IO.File.Delete(sTempCopy)
                     End Try
                 End Try
 
@@ -221,21 +219,19 @@ Partial Public Class LordaliaOutlook
                     sBod = GetMessageText(oMsg, oMsgMSG, sPath & "\" & l.ToString & "\")
                 End If
 
-                sMetaPath = RemoveChr0(oMsgMSG.From)
-
                 sHTML = RemoveChr0(oMsgMSG.BodyHTML)
 
-                Dim o As Object = Nothing
+                Dim oSenderEntry As Object = Nothing
 
                 sSender = ""
                 Try
-                    o = CObj(oMsg).Sender
+                    oSenderEntry = CObj(oMsg).Sender
                 Catch ex1 As Exception
                 End Try
 
                 ' If Sender could not be read, version 12 and later resolve the address entry from
                 ' PR_SENT_REPRESENTING_ENTRYID through the PropertyAccessor.
-                If o Is Nothing Then
+                If oSenderEntry Is Nothing Then
 
                     Try
                         If gnOutlookVersion > 11 Then
@@ -246,9 +242,9 @@ Partial Public Class LordaliaOutlook
                             Const PR_SENT_REPRESENTING_ENTRYID As String = _
                                 "http://schemas.microsoft.com/mapi/proptag/0x00410102"
 
-                            Dim sAEID As String = oPA.BinaryToString(oPA.GetProperty(PR_SENT_REPRESENTING_ENTRYID))
+                            Dim sEntryID As String = oPA.BinaryToString(oPA.GetProperty(PR_SENT_REPRESENTING_ENTRYID))
                             Dim oNS As Outlook.NameSpace = moA.Session
-                            o = oNS.GetAddressEntryFromID(sAEID)
+                            oSenderEntry = oNS.GetAddressEntryFromID(sEntryID)
 
                         End If
 
@@ -259,28 +255,28 @@ Partial Public Class LordaliaOutlook
 
 
                 'Work out the sender
-                If o IsNot Nothing Then 'sender address entry object exists
+                If oSenderEntry IsNot Nothing Then 'sender address entry object exists
 
                     Try
                         ' Version 12 and later take PrimarySmtpAddress for Exchange users, because
                         ' an Exchange entry's Address is not an SMTP address.
                         If gnOutlookVersion < 12 Then
 
-                            sSender = RemoveEmailBrackets(o.address)
+                            sSender = RemoveEmailBrackets(oSenderEntry.address)
 
                         Else
 
                             'vn.dt.04i
-                            Dim lUser As Outlook.OlAddressEntryUserType = o.AddressEntryUserType
+                            Dim lUser As Outlook.OlAddressEntryUserType = oSenderEntry.AddressEntryUserType
                             If lUser = Outlook.OlAddressEntryUserType.olExchangeUserAddressEntry Or lUser = Outlook.OlAddressEntryUserType.olExchangeRemoteUserAddressEntry Then
                                 Dim oEU As Object = Nothing
-                                oEU = o.GetExchangeUser()
+                                oEU = oSenderEntry.GetExchangeUser()
                                 If oEU IsNot Nothing Then
                                     sSender = oEU.PrimarySmtpAddress
                                 End If
                                 oEU = Nothing
                             Else
-                                sSender = RemoveEmailBrackets(o.address)
+                                sSender = RemoveEmailBrackets(oSenderEntry.address)
                             End If
 
                         End If
@@ -294,53 +290,53 @@ Partial Public Class LordaliaOutlook
                     ' Sender fallback order: address entry, then SenderEmailAddress, then the
                     ' parsed From, then the display name. A value counts as SMTP only if it
                     ' contains "@".
-                    If sSender = "" Then sSender = GetSMTPAddress(CType(oMsg.SenderName(), String), RemoveEmailBrackets(oMsg.SenderEmailAddress))
+                    If sSender = "" Then sSender = GetSMTPAddress(oMsg.SenderName(), RemoveEmailBrackets(oMsg.SenderEmailAddress))
                     If sSender.IndexOf("@") < 0 Then
-                        sSender = GetSMTPAddress(CType(oMsg.SenderName(), String), RemoveEmailBrackets(sFrom))
+                        sSender = GetSMTPAddress(oMsg.SenderName(), RemoveEmailBrackets(sFrom))
                         If sSender.IndexOf("@") >= 0 Then
-                            colAddresses.Add(sSender, CType(oMsg.SenderName(), String).ToString())
+                            colAddresses.Add(sSender, oMsg.SenderName())
                         End If
                     End If
-                    If sSender.IndexOf("@") < 0 Then sSender = CType(oMsg.SenderName(), String).ToString()
+                    If sSender.IndexOf("@") < 0 Then sSender = oMsg.SenderName()
                 Catch ex1 As Exception
                 End Try
 
                 Try
-                    With CType(oMsg, Outlook.MailItem)
+                    With oMsg
                         For l1 As Integer = 1 To .Recipients.Count
                             ' Every recipient, whether To, CC or BCC, gets a "TO " prefix, one per
                             ' line. sTORecipientsOrig below holds the same addresses without the
                             ' prefix.
                             If sTORecipients <> "" Then sTORecipients = sTORecipients & vbCrLf
                             Dim sUse As String = ""
-                            Dim ao As Outlook.Recipient = .Recipients.Item(l1)
-                            If ao.AddressEntry IsNot Nothing Then
+                            Dim oRecipient As Outlook.Recipient = .Recipients.Item(l1)
+                            If oRecipient.AddressEntry IsNot Nothing Then
                                 If gnOutlookVersion < 12 Then
-                                    sUse = RemoveEmailBrackets(ao.AddressEntry.Address)
+                                    sUse = RemoveEmailBrackets(oRecipient.AddressEntry.Address)
                                 Else
-                                    Dim lUser As Outlook.OlAddressEntryUserType = ao.AddressEntry.AddressEntryUserType
+                                    Dim lUser As Outlook.OlAddressEntryUserType = oRecipient.AddressEntry.AddressEntryUserType
                                     If lUser = Outlook.OlAddressEntryUserType.olExchangeUserAddressEntry Or lUser = Outlook.OlAddressEntryUserType.olExchangeRemoteUserAddressEntry Then
                                         Dim oEU As Object
-                                        oEU = ao.AddressEntry.GetExchangeUser()
+                                        oEU = oRecipient.AddressEntry.GetExchangeUser()
                                         If oEU IsNot Nothing Then
-                                            sUse = ao.AddressEntry.GetExchangeUser().PrimarySmtpAddress
+                                            sUse = oRecipient.AddressEntry.GetExchangeUser().PrimarySmtpAddress
                                         End If
                                     Else
-                                        sUse = RemoveEmailBrackets(ao.AddressEntry.Address)
+                                        sUse = RemoveEmailBrackets(oRecipient.AddressEntry.Address)
                                     End If
                                 End If
                             End If
 
                             If String.IsNullOrEmpty(sUse) Then sUse = ""
-                            If sUse = "" Then sUse = GetSMTPAddress(ao.Name(), RemoveEmailBrackets(ao.Address()))
+                            If sUse = "" Then sUse = GetSMTPAddress(oRecipient.Name(), RemoveEmailBrackets(oRecipient.Address()))
                             If String.IsNullOrEmpty(sUse) Then sUse = ""
                             ' Relies on lisRecips from the parsed .msg having the same order as
                             ' .Recipients. If it is shorter, the index exception ends the loop and
                             ' the list built so far is kept.
                             If sUse.IndexOf("@") < 0 Then sUse = lisRecips(l1 - 1).EmailNOLDAP
-                            If sUse.IndexOf("@") < 0 Then sUse = ao.Name()
+                            If sUse.IndexOf("@") < 0 Then sUse = oRecipient.Name()
                             If sUse <> "" Then sTORecipients = sTORecipients & "TO " & sUse
-                            ao = Nothing
+                            oRecipient = Nothing
                         Next
                     End With
                 Catch ex1 As Exception
@@ -356,41 +352,41 @@ Partial Public Class LordaliaOutlook
                 sFromAddress = sSender
 
                 Try
-                    With CType(oMsg, Outlook.MailItem)
+                    With oMsg
                         For l1 As Integer = 1 To .Recipients.Count
                             If Err.Number = 0 Then
                                 If sTORecipientsOrig <> "" Then sTORecipientsOrig = sTORecipientsOrig & vbCrLf
-                                Dim ao As Outlook.Recipient = .Recipients.Item(l1)
+                                Dim oRecipient As Outlook.Recipient = .Recipients.Item(l1)
                                 Dim sUse As String = ""
                                 If gnOutlookVersion < 12 Then
 
-                                    If ao.AddressEntry IsNot Nothing Then sUse = RemoveEmailBrackets(ao.AddressEntry.Address)
+                                    If oRecipient.AddressEntry IsNot Nothing Then sUse = RemoveEmailBrackets(oRecipient.AddressEntry.Address)
 
                                 Else
-                                    If ao.AddressEntry IsNot Nothing Then
+                                    If oRecipient.AddressEntry IsNot Nothing Then
 
-                                        Dim lUser As Outlook.OlAddressEntryUserType = ao.AddressEntry.AddressEntryUserType
+                                        Dim lUser As Outlook.OlAddressEntryUserType = oRecipient.AddressEntry.AddressEntryUserType
                                         If lUser = Outlook.OlAddressEntryUserType.olExchangeUserAddressEntry Or lUser = Outlook.OlAddressEntryUserType.olExchangeRemoteUserAddressEntry Then
                                             Dim oEU As Object
-                                            oEU = ao.AddressEntry.GetExchangeUser()
+                                            oEU = oRecipient.AddressEntry.GetExchangeUser()
                                             If oEU IsNot Nothing Then
-                                                sUse = ao.AddressEntry.GetExchangeUser().PrimarySmtpAddress
+                                                sUse = oRecipient.AddressEntry.GetExchangeUser().PrimarySmtpAddress
                                             End If
                                         Else
-                                            sUse = RemoveEmailBrackets(ao.AddressEntry.Address)
+                                            sUse = RemoveEmailBrackets(oRecipient.AddressEntry.Address)
                                         End If
 
                                     End If
                                 End If
 
                                 If String.IsNullOrEmpty(sUse) Then sUse = ""
-                                If sUse = "" Then sUse = GetSMTPAddress(ao.Name(), RemoveEmailBrackets(ao.Address()))
+                                If sUse = "" Then sUse = GetSMTPAddress(oRecipient.Name(), RemoveEmailBrackets(oRecipient.Address()))
                                 If String.IsNullOrEmpty(sUse) Then sUse = ""
                                 If sUse.IndexOf("@") < 0 Then sUse = lisRecips(l1 - 1).EmailNOLDAP
-                                If sUse.IndexOf("@") < 0 Then sUse = ao.Name()
+                                If sUse.IndexOf("@") < 0 Then sUse = oRecipient.Name()
 
                                 If sUse <> "" Then sTORecipientsOrig = sTORecipientsOrig & sUse
-                                ao = Nothing
+                                oRecipient = Nothing
                             End If
                         Next
                     End With
@@ -419,19 +415,17 @@ Partial Public Class LordaliaOutlook
                     ' Stripping the absolute temp prefix makes image references relative to the
                     ' .html file's own folder, so "<sPath>\1\img.png" becomes "img.png". The HTML
                     ' and its images must stay together in the same numbered subfolder.
-                    Dim sb As StringBuilder = New StringBuilder(Replace(sHTML, sPath & "\" & l.ToString & "\", ""))
                     Dim fstr As StreamWriter = New StreamWriter(sHTMPath)
-                    fstr.Write(sb.ToString)
+                    fstr.Write(Replace(sHTML, sPath & "\" & l.ToString & "\", ""))
                     fstr.Dispose()
-                    sb = Nothing
                 Catch ex1 As Exception
                 End Try
 
                 Dim sMsgKey As String
                 ' Key = 14-digit time + the first 50 characters of the sender, at most 64
                 ' characters. SentOn is used first, else the parsed ReceivedOrSentTime.
-                If sSentOnHelp <> "" Then
-                    sMsgKey = sSentOnHelp
+                If sSentOnTime <> "" Then
+                    sMsgKey = sSentOnTime
                 Else
                     sMsgKey = CDate(oMsgMSG.ReceivedOrSentTime()).ToString("yyyyMMddHHmmss")
                 End If
@@ -458,7 +452,7 @@ Partial Public Class LordaliaOutlook
 
                         Dim sAttPath As String = ""
                         ' Three-digit attachment prefix: 1000 + 7 = "1007", and Right(…, 3) gives
-                        ' "007". It must match the name ProcessAttachments2 used for the .txt
+                        ' "007". It must match the name ProcessItemAttachments used for the .txt
                         ' file. Above 999 attachments the prefix wraps, so 1000 gives "000".
                         Dim sNext As String = CStr(1000 + nAtt)
                         sNext = Right(sNext, 3)
@@ -480,7 +474,7 @@ Partial Public Class LordaliaOutlook
                         If Not bUnNamed Then
                             ' Substring(1) of "1007" is "007", the same prefix as sNext.
                             ' Attachments whose FileName threw are never passed on.
-                            If moDTSling.AddAttachment(CStr(1000 + nAtt).ToString.Substring(1) & oMsg.Attachments.Item(nAtt).FileName, CStr(sAttPath)) Then
+                            If moDTSling.AddAttachment(CStr(1000 + nAtt).Substring(1) & oMsg.Attachments.Item(nAtt).FileName, sAttPath) Then
 
                             End If
                         End If
@@ -493,14 +487,14 @@ Partial Public Class LordaliaOutlook
         moDTSling.SetFocusOnLordalia(bFocus)
 
         If moDTSling.DoDTSling(bSentItemsFolder, nPreselected) Then 'add the saved item into the folder specified
-            nFDOCID = 0
+            nFileID = 0
             Try
                 ' Val reads the leading number, so a non-numeric result gives 0. Zero means
                 ' nothing was filed, and the run returns without tagging or deleting anything.
-                nFDOCID = CInt(Val(moDTSling.GetFid()))
+                nFileID = CInt(Val(moDTSling.GetFid()))
             Catch ex2 As Exception
             End Try
-            If nFDOCID = 0 Then
+            If nFileID = 0 Then
                 CheckMailInLordalia(True, True)
                 Exit Sub
             End If
@@ -539,111 +533,111 @@ Partial Public Class LordaliaOutlook
                         End If
                     Catch ex As Exception
                     End Try
-                    Dim userPropLordaLiaDocID As Outlook.UserProperty = Nothing
+                    Dim oUserProperty As Outlook.UserProperty = Nothing
                     If nDocID <> 0 Then
 
                         Try
-                            userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaDocID")
+                            oUserProperty = oMsg.UserProperties("LordaLiaDocID")
                         Catch ex2 As Exception
                         End Try
-                        If userPropLordaLiaDocID Is Nothing Then
+                        If oUserProperty Is Nothing Then
                             Try
-                                userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaDocID", Outlook.OlUserPropertyType.olText)
+                                oUserProperty = oMsg.UserProperties.Add("LordaLiaDocID", Outlook.OlUserPropertyType.olText)
                             Catch ex2 As Exception
                             End Try
                         End If
-                        If userPropLordaLiaDocID Is Nothing Then
+                        If oUserProperty Is Nothing Then
                             Try
                                 ' Add is tried a second time when the first attempt returned
                                 ' nothing or threw.
-                                userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaDocID", Outlook.OlUserPropertyType.olText)
+                                oUserProperty = oMsg.UserProperties.Add("LordaLiaDocID", Outlook.OlUserPropertyType.olText)
                             Catch ex2 As Exception
                             End Try
                         End If
-                        If userPropLordaLiaDocID IsNot Nothing Then
+                        If oUserProperty IsNot Nothing Then
                             Try
                                 If nDocID = 0 Then
-                                    userPropLordaLiaDocID.Delete()
-                                    userPropLordaLiaDocID = Nothing
+                                    oUserProperty.Delete()
+                                    oUserProperty = Nothing
                                 Else
-                                    userPropLordaLiaDocID.Value = nDocID.ToString
-                                    If userPropLordaLiaDocID.Value = "0" Then
-                                        userPropLordaLiaDocID.Delete()
-                                        userPropLordaLiaDocID = Nothing
+                                    oUserProperty.Value = nDocID.ToString
+                                    If oUserProperty.Value = "0" Then
+                                        oUserProperty.Delete()
+                                        oUserProperty = Nothing
                                     End If
                                 End If
                             Catch ex2 As Exception
-                                userPropLordaLiaDocID.Delete()
-                                userPropLordaLiaDocID = Nothing
+                                oUserProperty.Delete()
+                                oUserProperty = Nothing
                             End Try
                         End If
 
-                        userPropLordaLiaDocID = Nothing
+                        oUserProperty = Nothing
                         Try
-                            userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaWDID")
+                            oUserProperty = oMsg.UserProperties("LordaLiaWDID")
                         Catch ex2 As Exception
                         End Try
-                        If userPropLordaLiaDocID Is Nothing Then
+                        If oUserProperty Is Nothing Then
                             Try
-                                userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaWDID", Outlook.OlUserPropertyType.olText)
+                                oUserProperty = oMsg.UserProperties.Add("LordaLiaWDID", Outlook.OlUserPropertyType.olText)
                             Catch ex2 As Exception
                             End Try
                         End If
-                        If userPropLordaLiaDocID Is Nothing Then
+                        If oUserProperty Is Nothing Then
                             Try
-                                userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaWDID", Outlook.OlUserPropertyType.olText)
+                                oUserProperty = oMsg.UserProperties.Add("LordaLiaWDID", Outlook.OlUserPropertyType.olText)
                             Catch ex2 As Exception
                             End Try
                         End If
-                        If userPropLordaLiaDocID IsNot Nothing Then
+                        If oUserProperty IsNot Nothing Then
                             Try
-                                userPropLordaLiaDocID.Value = nFDOCID.ToString
-                                If userPropLordaLiaDocID.Value = "0" Then
-                                    userPropLordaLiaDocID.Delete()
-                                    userPropLordaLiaDocID = Nothing
+                                oUserProperty.Value = nFileID.ToString
+                                If oUserProperty.Value = "0" Then
+                                    oUserProperty.Delete()
+                                    oUserProperty = Nothing
                                 End If
                             Catch ex2 As Exception
-                                userPropLordaLiaDocID.Delete()
-                                userPropLordaLiaDocID = Nothing
+                                oUserProperty.Delete()
+                                oUserProperty = Nothing
                             End Try
                         End If
                         ' LordaLiaWDName is written only while a LordaLiaWDID property exists.
                         ' Otherwise any old name is removed, so a name is never left without an
                         ' ID.
-                        If userPropLordaLiaDocID IsNot Nothing Then
-                            userPropLordaLiaDocID = Nothing
+                        If oUserProperty IsNot Nothing Then
+                            oUserProperty = Nothing
                             Try
-                                userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaWDName")
+                                oUserProperty = oMsg.UserProperties("LordaLiaWDName")
                             Catch ex2 As Exception
                             End Try
-                            If userPropLordaLiaDocID Is Nothing Then
+                            If oUserProperty Is Nothing Then
                                 Try
-                                    userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaWDName", Outlook.OlUserPropertyType.olText)
+                                    oUserProperty = oMsg.UserProperties.Add("LordaLiaWDName", Outlook.OlUserPropertyType.olText)
                                 Catch ex2 As Exception
                                     MsgBox("Adding " + gsBranding + " user Property: " + ex2.ToString + ": " + ex2.Message)
                                 End Try
                             End If
-                            If userPropLordaLiaDocID IsNot Nothing Then
+                            If oUserProperty IsNot Nothing Then
                                 Try
-                                    userPropLordaLiaDocID.Value = sFileNo
+                                    oUserProperty.Value = sFileNo
                                 Catch ex2 As Exception
                                     MsgBox("Setting " + gsBranding + " user Property: " + ex2.ToString + ": " + ex2.Message)
-                                    userPropLordaLiaDocID.Delete()
-                                    userPropLordaLiaDocID = Nothing
-                                    userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaWDID")
-                                    userPropLordaLiaDocID.Delete()
-                                    userPropLordaLiaDocID = Nothing
+                                    oUserProperty.Delete()
+                                    oUserProperty = Nothing
+                                    oUserProperty = oMsg.UserProperties("LordaLiaWDID")
+                                    oUserProperty.Delete()
+                                    oUserProperty = Nothing
                                 End Try
                             End If
                         Else
-                            userPropLordaLiaDocID = Nothing
+                            oUserProperty = Nothing
                             Try
-                                userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaWDName")
+                                oUserProperty = oMsg.UserProperties("LordaLiaWDName")
                             Catch ex2 As Exception
                             End Try
-                            If userPropLordaLiaDocID IsNot Nothing Then
+                            If oUserProperty IsNot Nothing Then
                                 Try
-                                    userPropLordaLiaDocID.Delete()
+                                    oUserProperty.Delete()
                                 Catch ex2 As Exception
                                 End Try
                             End If
@@ -664,73 +658,73 @@ Partial Public Class LordaliaOutlook
                             End If
                             oMsg.Save()
 
-                            userPropLordaLiaDocID = Nothing
+                            oUserProperty = Nothing
                             Try
-                                userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaDocID")
+                                oUserProperty = oMsg.UserProperties("LordaLiaDocID")
                             Catch ex2 As Exception
                             End Try
-                            If userPropLordaLiaDocID Is Nothing Then
+                            If oUserProperty Is Nothing Then
                                 Try
-                                    userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaDocID", Outlook.OlUserPropertyType.olText)
+                                    oUserProperty = oMsg.UserProperties.Add("LordaLiaDocID", Outlook.OlUserPropertyType.olText)
                                 Catch ex2 As Exception
                                 End Try
                             End If
-                            If userPropLordaLiaDocID Is Nothing Then
+                            If oUserProperty Is Nothing Then
                                 Try
-                                    userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaDocID", Outlook.OlUserPropertyType.olText)
+                                    oUserProperty = oMsg.UserProperties.Add("LordaLiaDocID", Outlook.OlUserPropertyType.olText)
                                 Catch ex2 As Exception
                                 End Try
                             End If
-                            If userPropLordaLiaDocID IsNot Nothing Then
+                            If oUserProperty IsNot Nothing Then
                                 Try
-                                    userPropLordaLiaDocID.Value = nDocID.ToString
+                                    oUserProperty.Value = nDocID.ToString
                                     If gnOutlookVersion < 12 Then oMsg.Subject() = oMsg.Subject() & "..."
                                     oMsg.Save()
                                 Catch ex2 As Exception
                                 End Try
                             End If
 
-                            userPropLordaLiaDocID = Nothing
+                            oUserProperty = Nothing
                             Try
-                                userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaWDID")
+                                oUserProperty = oMsg.UserProperties("LordaLiaWDID")
                             Catch ex2 As Exception
                             End Try
-                            If userPropLordaLiaDocID Is Nothing Then
+                            If oUserProperty Is Nothing Then
                                 Try
-                                    userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaWDID", Outlook.OlUserPropertyType.olText)
+                                    oUserProperty = oMsg.UserProperties.Add("LordaLiaWDID", Outlook.OlUserPropertyType.olText)
                                 Catch ex2 As Exception
                                 End Try
                             End If
-                            If userPropLordaLiaDocID Is Nothing Then
+                            If oUserProperty Is Nothing Then
                                 Try
-                                    userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaWDID", Outlook.OlUserPropertyType.olText)
+                                    oUserProperty = oMsg.UserProperties.Add("LordaLiaWDID", Outlook.OlUserPropertyType.olText)
                                 Catch ex2 As Exception
                                 End Try
                             End If
-                            If userPropLordaLiaDocID IsNot Nothing Then
+                            If oUserProperty IsNot Nothing Then
                                 Try
-                                    userPropLordaLiaDocID.Value = nFDOCID.ToString
+                                    oUserProperty.Value = nFileID.ToString
                                     If gnOutlookVersion < 12 Then oMsg.Subject() = oMsg.Subject() & "..."
                                     oMsg.Save()
                                 Catch ex2 As Exception
                                 End Try
                             End If
 
-                            userPropLordaLiaDocID = Nothing
+                            oUserProperty = Nothing
                             Try
-                                userPropLordaLiaDocID = oMsg.UserProperties("LordaLiaWDName")
+                                oUserProperty = oMsg.UserProperties("LordaLiaWDName")
                             Catch ex2 As Exception
                             End Try
-                            If userPropLordaLiaDocID Is Nothing Then
+                            If oUserProperty Is Nothing Then
                                 Try
-                                    userPropLordaLiaDocID = oMsg.UserProperties.Add("LordaLiaWDName", Outlook.OlUserPropertyType.olText)
+                                    oUserProperty = oMsg.UserProperties.Add("LordaLiaWDName", Outlook.OlUserPropertyType.olText)
                                 Catch ex2 As Exception
                                     MsgBox("Adding " + gsBranding + " name Property: " + ex2.ToString + ": " + ex2.Message)
                                 End Try
                             End If
-                            If userPropLordaLiaDocID IsNot Nothing Then
+                            If oUserProperty IsNot Nothing Then
                                 Try
-                                    userPropLordaLiaDocID.Value = sFileNo
+                                    oUserProperty.Value = sFileNo
                                 Catch ex2 As Exception
                                 End Try
                             End If

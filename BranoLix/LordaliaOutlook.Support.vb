@@ -235,7 +235,7 @@ Partial Public Class LordaliaOutlook
       Dim oStream As FileStream
 
       ' The save name is strSaveTo, a three-digit prefix and the bare file name, e.g. the third
-      ' attachment "a.pdf" (i = 2) gives strSaveTo & "003a.pdf". ProcessAttachments2 and
+      ' attachment "a.pdf" (i = 2) gives strSaveTo & "003a.pdf". ProcessItemAttachments and
       ' SetHTMLImages must build the same prefix, or image links and saved files no longer match.
       Dim sTemp As String = (1001 + i).ToString
       Dim sAppend As String = VB6.Right(sTemp, 3)
@@ -256,7 +256,7 @@ Partial Public Class LordaliaOutlook
     Next i
   End Sub
 
-  Private Sub ProcessAttachments2(ByVal oItem As Outlook.MailItem, ByVal strSaveTo As String)
+  Private Sub ProcessItemAttachments(ByVal oItem As Outlook.MailItem, ByVal strSaveTo As String)
     Dim i As Long = 0
     Dim oAtt As Outlook.Attachment
     For i = 1 To oItem.Attachments.Count

@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 Friend Class fAbout
 
-    Private gsAppName As String
+    Private msAppName As String
     Private msBranding As String
 
     Private Sub PictureBox1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PictureBox1.Click, PictureBox2.Click
@@ -9,10 +9,10 @@ Friend Class fAbout
     End Sub
 
     Private Sub btnOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOk.Click
-        If String.IsNullOrEmpty(gsAppName) Then
+        If String.IsNullOrEmpty(msAppName) Then
             Me.Close()
         End If
-        If gsAppName <> "Outlook" Then Me.Close()
+        If msAppName <> "Outlook" Then Me.Close()
 
         Dim hk As RegistryKey = Nothing
         Try
@@ -40,17 +40,17 @@ Friend Class fAbout
             End If
         End If
 
-        Dim nMinimHight As Integer = -1  ' setting to -1 so comparison will fail and default will be set in next step
+        Dim nMinimHeight As Integer = -1  ' setting to -1 so comparison will fail and default will be set in next step
         Try
-            nMinimHight = CInt(Val(Me.txtMinImageHeight.Text))
+            nMinimHeight = CInt(Val(Me.txtMinImageHeight.Text))
         Catch ex As Exception
 
         End Try
-        If nMinimHight < 0 Then
+        If nMinimHeight < 0 Then
             Me.txtMinImageHeight.Text = "70"
             Exit Sub
         Else
-            If CStr(nMinimHight) <> Me.txtMinImageHeight.Text Then
+            If CStr(nMinimHeight) <> Me.txtMinImageHeight.Text Then
                 Me.txtMinImageHeight.Text = "70"
                 Exit Sub
             End If
@@ -156,26 +156,26 @@ Friend Class fAbout
             MsgBox(ex.ToString & " - " & ex.Message)
         End Try
 
-        gsAppName = sAppName
+        msAppName = sAppName
         ' If this returns Nothing, the first GetValue throws and the Catch applies the defaults.
         Dim hk As RegistryKey = GetLordaliaWDRegistryKey()
-        Dim LogSaveTo As Integer
+        Dim nLogSaveTo As Integer
         Dim nAutoSaveSent As Integer
         Dim nAutoStart As Integer
         Dim nFocusLordaLiaAfterFiling As Integer
         Dim nMinimWidth As Integer
-        Dim nMinimHight As Integer
+        Dim nMinimHeight As Integer
         Dim nUseKnownAddress As Integer
         Try
             ' These defaults must stay in step with the Catch block and with the 150/70 reset
             ' values in btnOk_Click.
-            LogSaveTo = hk.GetValue("LogSaveTo", 0)
+            nLogSaveTo = hk.GetValue("LogSaveTo", 0)
             nAutoStart = hk.GetValue("AutoStart", 1)
             nAutoSaveSent = hk.GetValue("AutoSaveSent", 1)
             nUseKnownAddress = hk.GetValue("UseKnownAddress", 0)
             nFocusLordaLiaAfterFiling = hk.GetValue("FocusLordaLiaAfterFiling", 1)
             nMinimWidth = hk.GetValue("imgminwidth", 150)
-            nMinimHight = hk.GetValue("imgminheight", 70)
+            nMinimHeight = hk.GetValue("imgminheight", 70)
 
             ' A key that can be read but not written keeps the values read above.
             Try
@@ -185,17 +185,17 @@ Friend Class fAbout
             hk.Close()
         Catch ex As Exception
             ' some default values
-            LogSaveTo = 0
+            nLogSaveTo = 0
             nUseKnownAddress = 0
             nAutoSaveSent = 1
             nAutoStart = 1
             nFocusLordaLiaAfterFiling = 1
             nMinimWidth = 150
-            nMinimHight = 70
+            nMinimHeight = 70
             MsgBox("Please note that it is not possible to retrieve stored settings for this application. All settings have been reverted to default values. Please ask your IT Support to grant you the right to read and write from the HKEY_CURRENT_USER\Software\Evlavel section of your Registry.")
         End Try
 
-        If LogSaveTo = 1 Then
+        If nLogSaveTo = 1 Then
             Me.chkLogSaveTo.Checked = True
         Else
             Me.chkLogSaveTo.Checked = False
@@ -227,7 +227,7 @@ Friend Class fAbout
             Me.chkExistingEmails.Checked = True
         End If
         Me.txtMinImageWidth.Text = nMinimWidth
-        Me.txtMinImageHeight.Text = nMinimHight
+        Me.txtMinImageHeight.Text = nMinimHeight
 
         If sAppName <> "Outlook" Then
             ' With the designer layout, btnOk moves up to 240, so the client height becomes 240 +

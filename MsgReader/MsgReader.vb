@@ -29,10 +29,10 @@ Public Class MsgReader
 #Region " Load File "
     Public Sub LoadFile(ByVal sFileName As String)
 
-        Dim bLoadMethod2 As Boolean
+        Dim bLoadFailed As Boolean
         Dim l As Long
         Dim f As Long
-        Dim strRecipient As Long
+        Dim lRecipient As Long
         Dim strTempEmail As String
 
         Dim iostream As IO.Stream = Nothing
@@ -61,7 +61,7 @@ Public Class MsgReader
         ReDim mstrAttachments(-1)
         ReDim mstrAttachmentContentIDs(-1)
 
-        bLoadMethod2 = False
+        bLoadFailed = False
         Try
 
             iostream = IO.File.OpenRead(sFileName)
@@ -79,17 +79,17 @@ Public Class MsgReader
 
             'This file formt caused an error
             If msg IsNot Nothing Then Try : msg.Dispose() : Catch : End Try : msg = Nothing
-            bLoadMethod2 = True
+            bLoadFailed = True
         End Try
 
-        ' Runs only when the first open or parse threw. After this block, bLoadMethod2 is True
+        ' Runs only when the first open or parse threw. After this block, bLoadFailed is True
         ' only if the copy failed as well.
-        If bLoadMethod2 = True Then
+        If bLoadFailed = True Then
             'Retry with a temporary copy of the file
             '   How to handle Unauthorized Exceptions thrown by File I/O Methods
             '       $  https://msdn.microsoft.com/en-us/library/c6cfw35a.aspx
 
-            bLoadMethod2 = False
+            bLoadFailed = False
             Dim tempMSGpath As String = ""
             Try
                 ' GetTempFileName creates an empty file. Copy with overwrite replaces it, and the
@@ -112,11 +112,11 @@ Public Class MsgReader
                 'This file formt caused an error
                 If msg IsNot Nothing Then Try : msg.Dispose() : Catch : End Try : msg = Nothing
                 If tempMSGpath <> "" Then Try : System.IO.File.Delete(tempMSGpath) : Catch : End Try
-                bLoadMethod2 = True
+                bLoadFailed = True
             End Try
         End If
 
-        If bLoadMethod2 = False Then
+        If bLoadFailed = False Then
 
             'proccess header info
             mstrSubject = RemoveChr0(msg.Subject)
@@ -130,19 +130,19 @@ Public Class MsgReader
             Catch ex As Exception
                 'The RTF Conversion Failed
 
-                Dim FileConverterp As dtSearch.Engine.FileConverter = Nothing
+                Dim oConverter As dtSearch.Engine.FileConverter = Nothing
                 Try
-                    FileConverterp = New dtSearch.Engine.FileConverter()
-                    FileConverterp.InputText = mstrBody
-                    FileConverterp.OutputFormat = dtSearch.Engine.OutputFormats.itRTF
-                    FileConverterp.OutputToString = True
-                    FileConverterp.Execute()
-                    mstrRTFBody = FileConverterp.OutputString
+                    oConverter = New dtSearch.Engine.FileConverter()
+                    oConverter.InputText = mstrBody
+                    oConverter.OutputFormat = dtSearch.Engine.OutputFormats.itRTF
+                    oConverter.OutputToString = True
+                    oConverter.Execute()
+                    mstrRTFBody = oConverter.OutputString
                 Catch
                     'RTF Conversion Also Failed, So No RTFBody
                     mstrRTFBody = ""
                 End Try
-                If FileConverterp IsNot Nothing Then Try : FileConverterp.Dispose() : Catch : End Try : FileConverterp = Nothing
+                If oConverter IsNot Nothing Then Try : oConverter.Dispose() : Catch : End Try : oConverter = Nothing
             End Try
 
             mstrHTMLBody = RemoveChr0(msg.BodyHTML)
@@ -197,19 +197,19 @@ Public Class MsgReader
             ProcessAttachments(msg)
 
             Dim objRecipient As iwantedue.OutlookStorage.Recipient
-            For strRecipient = 0 To msg.Recipients.Count - 1
-                objRecipient = msg.Recipients(CInt(strRecipient))
+            For lRecipient = 0 To msg.Recipients.Count - 1
+                objRecipient = msg.Recipients(CInt(lRecipient))
                 ' Any type other than To or CC is recorded as "BCC".
                 Select Case objRecipient.Type
                     Case iwantedue.OutlookStorage.RecipientType.To
-                        mstrRecipientTypes(strRecipient) = "To"
+                        mstrRecipientTypes(lRecipient) = "To"
                     Case iwantedue.OutlookStorage.RecipientType.CC
-                        mstrRecipientTypes(strRecipient) = "CC"
+                        mstrRecipientTypes(lRecipient) = "CC"
                     Case Else
-                        mstrRecipientTypes(strRecipient) = "BCC"
+                        mstrRecipientTypes(lRecipient) = "BCC"
                 End Select
 
-                mstrRecipientNames(strRecipient) = RemoveChr0(objRecipient.DisplayName)
+                mstrRecipientNames(lRecipient) = RemoveChr0(objRecipient.DisplayName)
                 If mblnNoLDAP Then
                     strTempEmail = ""
                     Try
@@ -224,9 +224,9 @@ Public Class MsgReader
                 End If
 
                 If String.IsNullOrEmpty(strTempEmail) Then
-                    mstrRecipientEmails(strRecipient) = ""
+                    mstrRecipientEmails(lRecipient) = ""
                 Else
-                    mstrRecipientEmails(strRecipient) = strTempEmail
+                    mstrRecipientEmails(lRecipient) = strTempEmail
                 End If
             Next
             SetHTMLBody(msg)
@@ -568,8 +568,8 @@ Public Class MsgReader
     End Sub
     Private Sub SetHTMLBody(ByVal oMsg As iwantedue.OutlookStorage.Message)
 
-        Dim l2 As String
-        Dim l3 As String
+        Dim nTableEnd As Integer
+        Dim nTableStart As Integer
 
         ' Returns at once when the message already has a usable HTML body. Conversion, image
         ' relinking, the Filename table removal, the optional header and the .html temp file apply
@@ -686,19 +686,19 @@ Public Class MsgReader
 
         SetHTMLImages(oMsg)
 
-        l3 = InStr(mstrHTMLBody, "<!-- field: Filename -->", vbTextCompare)
-        If l3 > 0 Then
+        nTableStart = InStr(mstrHTMLBody, "<!-- field: Filename -->", vbTextCompare)
+        If nTableStart > 0 Then
             ' The table removed is the one holding the "<!-- field: Filename -->" marker. It runs
             ' from the nearest "<table " before the marker to the first "</table>" after that
             ' point. Nothing is removed if any of the three searches fails.
-            l3 = InStrRev(mstrHTMLBody, "<table ", l3, vbTextCompare)
-            If l3 > 0 Then
-                l2 = InStr(l3, mstrHTMLBody, "</table>", vbTextCompare)
-                If l2 > 0 Then
-                    ' Len - l2 - 7 keeps everything after the eight-character "</table>". With l2
-                    ' = 100 and a length of 150, the last 43 characters start at 108, just past
-                    ' the tag at 100 to 107.
-                    mstrHTMLBody = Left(mstrHTMLBody, l3 - 1) & Right(mstrHTMLBody, Len(mstrHTMLBody) - l2 - 7)
+            nTableStart = InStrRev(mstrHTMLBody, "<table ", nTableStart, vbTextCompare)
+            If nTableStart > 0 Then
+                nTableEnd = InStr(nTableStart, mstrHTMLBody, "</table>", vbTextCompare)
+                If nTableEnd > 0 Then
+                    ' Len - nTableEnd - 7 keeps everything after the eight-character "</table>".
+                    ' With nTableEnd = 100 and a length of 150, the last 43 characters start at
+                    ' 108, just past the tag at 100 to 107.
+                    mstrHTMLBody = Left(mstrHTMLBody, nTableStart - 1) & Right(mstrHTMLBody, Len(mstrHTMLBody) - nTableEnd - 7)
                 End If
             End If
         End If

@@ -30,7 +30,7 @@ Partial Public Class LordaLiaRibbon
         End If
     End Sub
     Private Sub LordaLiaRibbon_Load(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonUIEventArgs) Handles Me.Load
-        Globals.ThisAddIn.oFoo = Me
+        Globals.ThisAddIn.oRibbon = Me
     End Sub
 
     Private Sub btnAbout_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles btnAbout.Click

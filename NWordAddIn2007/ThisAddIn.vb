@@ -9,7 +9,7 @@ Public Class ThisAddIn
 
     Friend Application As Word.Application
     Friend moDL As BranoLix.LordaliaWord
-    Private moFoo As LordaLiaRibbon
+    Private moRibbon As LordaLiaRibbon
 
     Public Sub New(ByVal oFactory As Microsoft.Office.Tools.Word.Factory, ByVal oApplication As Word.Application)
         Globals.Factory = oFactory
@@ -17,19 +17,19 @@ Public Class ThisAddIn
         Application = oApplication
     End Sub
 
-    Friend Property oFoo() As LordaLiaRibbon
+    Friend Property oRibbon() As LordaLiaRibbon
         Get
-            Return moFoo
+            Return moRibbon
         End Get
         Set(ByVal value As LordaLiaRibbon)
-            moFoo = value
+            moRibbon = value
             SetBranding()
         End Set
     End Property
 
     Private Sub SetBranding()
-        If moFoo IsNot Nothing AndAlso moDL IsNot Nothing Then
-            moFoo.SetBranding()
+        If moRibbon IsNot Nothing AndAlso moDL IsNot Nothing Then
+            moRibbon.SetBranding()
         End If
     End Sub
 
