@@ -49,9 +49,8 @@ Public Class LordaLiaExcel
             msCoName = moDTSling.CoName()
         End If
 
-        Dim lresult As Integer
         Dim lhWnd As Integer
-        Dim bAutoSave As Boolean = True
+        Dim bFocus As Boolean = True
         Dim bLogSaveTo As Boolean
         ' The subfolder name is the date then the time, so it is 14 digits in the form
         ' yyyyMMddhhmmss.
@@ -62,7 +61,7 @@ Public Class LordaLiaExcel
         Dim sSaveToFolder As String
         Dim sWorkbookName As String
         Dim sPath As String
-        Dim k As Integer
+        Dim nDocID As Integer
         Dim bWorkbookSaved As Boolean
         Dim oWb As Microsoft.Office.Interop.Excel.Workbook
         Dim lResponse As Integer
@@ -72,7 +71,7 @@ Public Class LordaLiaExcel
         reg = GetLordaliaWDRegistryKey()
         If reg Is Nothing Then
             bLogSaveTo = False
-            bAutoSave = False
+            bFocus = False
         Else
             ' Keeps the registry value and gsBranding in step with the branding the DTSling
             ' reports.
@@ -83,9 +82,9 @@ Public Class LordaLiaExcel
 
             lResponse = reg.GetValue("FocusLordaLiaAfterFiling", 0)
             If lResponse = 1 Then
-                bAutoSave = True
+                bFocus = True
             Else
-                bAutoSave = False
+                bFocus = False
             End If
 
             lResponse = reg.GetValue("LogSaveTo", 0)
@@ -206,17 +205,17 @@ Public Class LordaLiaExcel
                     Return
                 End If
                 moDTSling.SetDTWindow(lhWnd)
-                bAutoSave = moDTSling.GetFocusOnLordalia()
+                bFocus = moDTSling.GetFocusOnLordalia()
                 ' Val gives 0 for a missing or non-numeric id, and then no message is posted.
-                k = Val(moDTSling.GetFDOCID(1))
-                If k <> 0 Then
+                nDocID = Val(moDTSling.GetFDOCID(1))
+                If nDocID <> 0 Then
                     If lhWnd <> 0 Then
                         ' The DTSling's focus setting picks between opening and signing out the
                         ' document.
-                        If bAutoSave Then
-                            TryToPostMessage(lhWnd, WM_FILE_OPEN, k)
+                        If bFocus Then
+                            TryToPostMessage(lhWnd, WM_FILE_OPEN, nDocID)
                         Else
-                            TryToPostMessage(lhWnd, WM_FILE_SIGNOUT, k)
+                            TryToPostMessage(lhWnd, WM_FILE_SIGNOUT, nDocID)
                         End If
                     End If
                 End If

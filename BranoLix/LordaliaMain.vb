@@ -420,10 +420,10 @@ Public Class LordaliaWord
         moDTSling.LogSaveTo(bLogSaveTo)
         moDTSling.UseDTDocs(False)
 
-        Dim dtTmr As Date = Date.Today
-        Dim dTmr As String = dtTmr.ToString("yyyyMMdd")
+        Dim dtToday As Date = Date.Today
+        Dim sToday As String = dtToday.ToString("yyyyMMdd")
         ' 14 digits: yyyyMMdd followed by hhmmss, where hh is the 12-hour hour.
-        Dim sDayAndTime As String = dTmr & Date.Now.ToString("hhmmss")
+        Dim sDayAndTime As String = sToday & Date.Now.ToString("hhmmss")
 
         Dim sDirBase As String = System.IO.Path.GetTempPath & "WDDTSave"
 
