@@ -126,8 +126,8 @@ Partial Public Class LordaliaOutlook
         If Not bAmDone Then
             Dim oColl As New Collection
             oColl.Add(oMail)
-            Dim l As Integer = 0
-            Dim oM As Outlook.MailItem
+            Dim nLinkedDocID As Integer = 0
+            Dim oOriginal As Outlook.MailItem
             Dim sCI As String = ""
             Try
                 sCI = oMail.ConversationIndex
@@ -140,77 +140,77 @@ Partial Public Class LordaliaOutlook
             ' Candidates are tried in order: the active inspector, the first selected item of the
             ' active explorer, then every open inspector.
             If sCI <> "" Then
-                oM = Nothing
+                oOriginal = Nothing
                 Try
-                    oM = moA.ActiveInspector.CurrentItem
-                    sConversationIndex = oM.ConversationIndex
+                    oOriginal = moA.ActiveInspector.CurrentItem
+                    sConversationIndex = oOriginal.ConversationIndex
                 Catch ex As Exception
-                    oM = Nothing
+                    oOriginal = Nothing
                     sConversationIndex = ""
                 End Try
-                If oM IsNot Nothing Then
+                If oOriginal IsNot Nothing Then
                     Try
                         ' Substring throws when the candidate's index is longer than the sent one,
                         ' and the catch treats that as no match.
                         If sConversationIndex <> oMail.ConversationIndex.Substring(0, sConversationIndex.Length) Then
-                            oM = Nothing
+                            oOriginal = Nothing
                             sConversationIndex = ""
                         End If
                     Catch ex As Exception
-                        oM = Nothing
+                        oOriginal = Nothing
                         sConversationIndex = ""
                     End Try
                 End If
-                If oM Is Nothing Then
+                If oOriginal Is Nothing Then
                     Try
-                        oM = moA.ActiveExplorer.Selection.Item(1)
-                        sConversationIndex = oM.ConversationIndex
+                        oOriginal = moA.ActiveExplorer.Selection.Item(1)
+                        sConversationIndex = oOriginal.ConversationIndex
                     Catch ex As Exception
-                        oM = Nothing
+                        oOriginal = Nothing
                         sConversationIndex = ""
                     End Try
                 End If
-                If oM IsNot Nothing Then
+                If oOriginal IsNot Nothing Then
                     Try
                         If sConversationIndex <> oMail.ConversationIndex.Substring(0, sConversationIndex.Length) Then
-                            oM = Nothing
+                            oOriginal = Nothing
                             sConversationIndex = ""
                         End If
                     Catch ex As Exception
-                        oM = Nothing
+                        oOriginal = Nothing
                         sConversationIndex = ""
                     End Try
                 End If
-                If oM Is Nothing Then
+                If oOriginal Is Nothing Then
                     For Each oI As Outlook.Inspector In moA.Inspectors
-                        oM = Nothing
+                        oOriginal = Nothing
                         Try
-                            oM = oI.CurrentItem
-                            sConversationIndex = oM.ConversationIndex
+                            oOriginal = oI.CurrentItem
+                            sConversationIndex = oOriginal.ConversationIndex
                         Catch ex As Exception
-                            oM = Nothing
+                            oOriginal = Nothing
                             sConversationIndex = ""
                         End Try
-                        If oM IsNot Nothing Then
+                        If oOriginal IsNot Nothing Then
                             Try
                                 If sConversationIndex <> oMail.ConversationIndex.Substring(0, sConversationIndex.Length) Then
-                                    oM = Nothing
+                                    oOriginal = Nothing
                                     sConversationIndex = ""
                                 End If
                             Catch ex As Exception
-                                oM = Nothing
+                                oOriginal = Nothing
                                 sConversationIndex = ""
                             End Try
                         End If
-                        If oM IsNot Nothing Then
+                        If oOriginal IsNot Nothing Then
                             Exit For
                         End If
                     Next
                 End If
-                If oM IsNot Nothing Then
+                If oOriginal IsNot Nothing Then
                     Dim bSame As Boolean
                     Try
-                        If oM.ConversationIndex = oMail.ConversationIndex.Substring(0, sConversationIndex.Length) Then
+                        If oOriginal.ConversationIndex = oMail.ConversationIndex.Substring(0, sConversationIndex.Length) Then
                             bSame = True
                         Else
                             bSame = False
@@ -219,12 +219,12 @@ Partial Public Class LordaliaOutlook
                         bSame = False
                     End Try
                     If bSame Then
-                        CheckIfItemInLordalia(oM)
+                        CheckIfItemInLordalia(oOriginal)
                         Dim oProp As Outlook.UserProperty
                         Dim oProps As Outlook.UserProperties = Nothing
                         oProp = Nothing
                         Try
-                            oProps = oM.UserProperties
+                            oProps = oOriginal.UserProperties
                         Catch ex As Exception
                         End Try
 
@@ -234,16 +234,16 @@ Partial Public Class LordaliaOutlook
                             Catch ex As Exception
                             End Try
                         End If
-                        If oProp Is Nothing Then GoTo w5
-                        ' Val gives 0 for text that is not numeric. l also stays 0 when the
-                        ' property is missing, and the item is then filed without a link.
-                        l = Val(oProp.Value.ToString)
+                        If oProp Is Nothing Then GoTo SaveSentItem
+                        ' Val gives 0 for text that is not numeric. nLinkedDocID also stays 0 when
+                        ' the property is missing, and the item is then filed without a link.
+                        nLinkedDocID = Val(oProp.Value.ToString)
                     End If
                 End If
             End If
-w5:
+SaveSentItem:
             ' The third argument is the linked document ID, 0 when no original was found.
-            SaveItemsToLordalia(oColl, True, l)
+            SaveItemsToLordalia(oColl, True, nLinkedDocID)
         End If
 
     End Sub
@@ -350,7 +350,7 @@ w5:
                     ' returning False.
                     Cursor.Current = Cursors.WaitCursor
 
-                    GoTo z1
+                    GoTo UpgradeFields
                 Else
                     Return True
                 End If
@@ -361,7 +361,7 @@ w5:
             Return True
         End Try
 
-z1:
+UpgradeFields:
         Try
             ' Leftover temporary "2" definitions are removed first, so the copy below starts
             ' without them.
