@@ -40,7 +40,7 @@ Partial Public Class LordaliaOutlook
         ' Returns before the trawl component is touched, so Done is not called on this path.
         If DTDocsRunning() Then Exit Sub
 
-        Dim mnCount As Integer
+        Dim lCount As Integer
         Dim oMail As iwantedue.OutlookStorage.Message
         Dim ouMailConverted As Outlook.MailItem
         Dim sParsedSentTime As String
@@ -76,7 +76,7 @@ Partial Public Class LordaliaOutlook
         Dim bMailItem As Boolean
         bMailItem = True
 
-        mnCount = 1
+        lCount = 1
         moDTTrawl.SetStepValue(1, 1)
 
         ouMailConverted = Nothing
@@ -538,11 +538,11 @@ Partial Public Class LordaliaOutlook
             moDTTrawl.SetStep(3, 1, True, bTrawlInputTolerance)
             moDTTrawl.SetStep(4, moDTTrawl.MSGCount, True, bTrawlInputTolerance)
             ' At most one message is added in this call, after the list was cleared at the start.
-            For mnCount = 1 To moDTTrawl.MSGCount
-                moDTTrawl.SetStepValue(4, mnCount)
+            For lCount = 1 To moDTTrawl.MSGCount
+                moDTTrawl.SetStepValue(4, lCount)
                 ' A zero result means the message was not found in the store, and nothing is
                 ' stamped.
-                If moDTTrawl.GetFDOCID(mnCount) Then
+                If moDTTrawl.GetFDOCID(lCount) Then
 
                     ouMailConverted = Nothing
                     Try
@@ -579,7 +579,7 @@ Partial Public Class LordaliaOutlook
                         If Not up Is Nothing Then
                             ' The ID is stored as text in a text property. DocInFile reads it back
                             ' through Val.
-                            up.Value = moDTTrawl.GetFDOCID(mnCount)
+                            up.Value = moDTTrawl.GetFDOCID(lCount)
                         End If
 
 
@@ -605,7 +605,7 @@ Partial Public Class LordaliaOutlook
                         End If
 
                         If Not up Is Nothing Then
-                            up.Value = moDTTrawl.GetFID(mnCount)
+                            up.Value = moDTTrawl.GetFID(lCount)
                         End If
 
                         up = Nothing
@@ -622,7 +622,7 @@ Partial Public Class LordaliaOutlook
                             End Try
                         End If
                         If Not up Is Nothing Then
-                            up.Value = moDTTrawl.GetFIL(mnCount)
+                            up.Value = moDTTrawl.GetFIL(lCount)
                         End If
                         ' A single Save after all three properties are set.
                         ouMailConverted.Save()
